@@ -3,7 +3,6 @@ Imports System.Xml
 Imports System.Windows.Forms
 Imports System.Data
 Imports System.Data.SqlClient
-Imports System.Data.SqlDbType
 Imports System.IO.Compression
 Imports Ionic.Zip
 
