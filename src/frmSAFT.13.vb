@@ -361,20 +361,14 @@ Partial Public Class frmSAFT
                             End If
                         End If
 
-                        Dim VlrTotal As Decimal = CDec("" & Rdr.GetValue(Rdr.GetOrdinal("TotDoc")))
-                        Dim VlrImposto As Decimal = Math.Round(CDec("" & Rdr.GetValue(Rdr.GetOrdinal("TotIva"))), 2)
-                        Dim VlrLiquido As Decimal = VlrTotal - VlrImposto
+                        .DocumentTotals = TotaisDoc(Rdr)
                         Dim LinhasOK As Boolean = False
                         ' Sales are written as credit amounts and credit notes as debit amounts,
                         ' the credit notes with their lines' References.
-                        If Not PreencherLinhasWorking(.Line, IdDoc, Not bNC, CDate("" & Rdr.GetValue(Rdr.GetOrdinal("DataEntrega"))), VlrLiquido, LinhasOK, 0, bNC) Then
+                        If Not PreencherLinhasWorking(.Line, IdDoc, Not bNC, CDate("" & Rdr.GetValue(Rdr.GetOrdinal("DataEntrega"))), .DocumentTotals.NetTotal, LinhasOK, 0, bNC) Then
                             Rdr.Close()
                             Return False
                         End If
-                        .DocumentTotals = New SourceDocumentsWorkingDocumentsWorkDocumentDocumentTotals
-                        .DocumentTotals.TaxPayable = VlrImposto
-                        .DocumentTotals.NetTotal = VlrTotal - VlrImposto
-                        .DocumentTotals.GrossTotal = VlrTotal
                         If Estado <> 2 Then
                             If bNC Then
                                 VlrDebito += .DocumentTotals.NetTotal
@@ -507,19 +501,13 @@ Partial Public Class frmSAFT
                         .MovementEndTimeSpecified = True
                     End If
 
-                    Dim VlrTotal As Decimal = CDec("" & Rdr.GetValue(Rdr.GetOrdinal("TotDoc")))
-                    Dim VlrImposto As Decimal = Math.Round(CDec("" & Rdr.GetValue(Rdr.GetOrdinal("TotIva"))), 2)
-                    Dim VlrLiquido As Decimal = VlrTotal - VlrImposto
+                    .DocumentTotals = TotaisDoc(Rdr)
                     Dim LinhasOK As Boolean = False
                     ' The movement lines have no tax point date.
-                    If Not PreencherLinhasWorking(.Line, IdDoc, True, Nothing, VlrLiquido, LinhasOK, 0, False) Then
+                    If Not PreencherLinhasWorking(.Line, IdDoc, True, Nothing, .DocumentTotals.NetTotal, LinhasOK, 0, False) Then
                         Rdr.Close()
                         Return False
                     End If
-                    .DocumentTotals = New SourceDocumentsWorkingDocumentsWorkDocumentDocumentTotals
-                    .DocumentTotals.TaxPayable = VlrImposto
-                    .DocumentTotals.NetTotal = VlrTotal - VlrImposto
-                    .DocumentTotals.GrossTotal = VlrTotal
                     ' Annulled guides count neither lines nor quantities. The line array may end
                     ' with an unused (Nothing) slot.
                     If Estado <> 2 Then
@@ -550,6 +538,17 @@ Partial Public Class frmSAFT
             Return False
         End Try
         Return True
+    End Function
+
+    ''' <summary>
+    ''' The header totals: the tax rounded to 2 places, and the net total the gross total less that tax.
+    ''' </summary>
+    Private Function TotaisDoc(ByVal Rdr As SqlDataReader) As SourceDocumentsWorkingDocumentsWorkDocumentDocumentTotals
+        Dim T As New SourceDocumentsWorkingDocumentsWorkDocumentDocumentTotals
+        T.GrossTotal = CDec("" & Rdr.GetValue(Rdr.GetOrdinal("TotDoc")))
+        T.TaxPayable = Math.Round(CDec("" & Rdr.GetValue(Rdr.GetOrdinal("TotIva"))), 2)
+        T.NetTotal = T.GrossTotal - T.TaxPayable
+        Return T
     End Function
 
     Private Function MoradaLocal(ByVal sLocal As String) As AddressStructure
