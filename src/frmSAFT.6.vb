@@ -382,6 +382,8 @@ Partial Public Class frmSAFT
                 ' The order matters: tax table, then customer, then products, then documents. Each
                 ' step runs only if the previous one returned True.
                 bRet = CriarTabelaIVA(F)
+                ' CriarTabelaIVA leaves BarraV full on its own scale; the three steps below go on it.
+                BarraV.Maximum = BarraV.Value + 3
 
                 If bRet Then
                     BarraV.Value += 1
