@@ -109,13 +109,15 @@ Partial Public Class frmSAFT
                 myWriter.Close()
                 'Tentativa de reduzir teamanho do ficheiro
                 '1 - Carregar o ficheiro em memória
-                Editor.LoadFile(FullNameXml, RichTextBoxStreamType.PlainText)
+                ' Read and written again in the writer's encoding: Mono's RichTextBox saves plain text
+                ' as ASCII, which turned every accented letter into "?".
+                Editor.Text = File.ReadAllText(FullNameXml, System.Text.Encoding.Default)
                 'pesquisar por simbolo
                 'tag AAAA = "&#x1F;" 
                 Editor.Text = Editor.Text.Replace("&#x1F;", "_")
 
                 '2 - Gravar de novo o ficheiro
-                Editor.SaveFile(FullNameXml, RichTextBoxStreamType.PlainText)
+                File.WriteAllText(FullNameXml, Editor.Text, System.Text.Encoding.Default)
             Catch ex1 As System.IO.IOException
                 'Io
                 MsgBox("Erro IO:" & ex1.Message)
