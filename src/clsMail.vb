@@ -68,11 +68,18 @@ Public Class clsMail
                     oMsg.Attachments.Add(New Attachment(s))
                 Next
 
-                Using oSmtp As New SmtpClient(sHost, iPorta)
-                    oSmtp.EnableSsl = False
-                    If sUser.Length > 0 Then oSmtp.Credentials = New NetworkCredential(sUser, "" & SMTP_Senha)
-                    oSmtp.Send(oMsg)
-                End Using
+                ' Mono's MailMessage does not close its attachments' files, so they are closed here.
+                Try
+                    Using oSmtp As New SmtpClient(sHost, iPorta)
+                        oSmtp.EnableSsl = False
+                        If sUser.Length > 0 Then oSmtp.Credentials = New NetworkCredential(sUser, "" & SMTP_Senha)
+                        oSmtp.Send(oMsg)
+                    End Using
+                Finally
+                    For Each oAnexo As Attachment In oMsg.Attachments
+                        oAnexo.Dispose()
+                    Next
+                End Try
             End Using
             Return True
         Catch ex As Exception
