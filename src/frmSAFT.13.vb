@@ -508,11 +508,10 @@ Partial Public Class frmSAFT
                         Rdr.Close()
                         Return False
                     End If
-                    ' Annulled guides count neither lines nor quantities. The line array may end
-                    ' with an unused (Nothing) slot.
+                    ' Annulled guides count neither lines nor quantities.
                     If Estado <> 2 Then
                         For Each L As SourceDocumentsWorkingDocumentsWorkDocumentLine In .Line
-                            If L IsNot Nothing Then NumLinhas += 1 : Quantidade += L.Quantity
+                            NumLinhas += 1 : Quantidade += L.Quantity
                         Next
                     End If
                 End With

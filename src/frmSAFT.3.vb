@@ -57,7 +57,7 @@ Partial Public Class frmSAFT
                     & " L.LiquidoLinhaDoc AS Liquido, L.IvaLinhaDoc, ISNULL(D.IdDocumento,0) AS RefID, " _
                     & " D.SAFT_TxtNo, CONVERT(DateTime,D.DataEmiDocumento,120) AS DataEmissao, " _
                     & " ISNULL(TI.RegiaoIVA,0) as Regiao, " _
-                    & " CASE WHEN LEN(RTRIM(LTRIM(ISNULL(IA.TipoIseIVA,0)))) = 0 " _
+                    & " CASE WHEN LEN(RTRIM(LTRIM(ISNULL(CAST(IA.TipoIseIVA AS NVARCHAR(10)),'')))) = 0 " _
                     & " THEN ISNULL(IB.TipoIseIVA,0) " _
                     & " ELSE ISNULL(IA.TipoIseIVA,0) END As Isencao, " _
                     & " CASE WHEN LEN(RTRIM(LTRIM(ISNULL(IA.DescIIva,'')))) = 0 " _
@@ -425,7 +425,7 @@ Partial Public Class frmSAFT
                     LinHaArray = 1
                 Else
                     LinHaArray = LinHaArray + 1
-                    ReDim Preserve Linhas(LinHaArray)
+                    ReDim Preserve Linhas(LinHaArray - 1)
                 End If
                 Linhas(LinHaArray - 1) = ln
             End While
@@ -523,16 +523,17 @@ Partial Public Class frmSAFT
                     LinHaArray = 1
                 Else
                     LinHaArray = LinHaArray + 1
-                    ReDim Preserve Linhas(LinHaArray)
+                    ReDim Preserve Linhas(LinHaArray - 1)
                 End If
                 Linhas(LinHaArray - 1) = ln
             End If
-            ' When the header total TotalMerc differs from the sum of the signed line amounts, the
-            ' difference is absorbed by product lines from the last one backwards. Example: lines
-            ' of 100 and 30 against a header total of 120 give AC = 10, so the last line drops to
-            ' 20 and the first stays at 100.
-            If TotalMerc <> TotLinha Then
-                Dim AC As Decimal = TotLinha - TotalMerc
+            ' When the header total TotalMerc differs in size from the sum of the signed line
+            ' amounts, the difference is absorbed by product lines from the last one backwards.
+            ' Example: lines of 100 and 30 (or -100 and -30 in a credit note) against a header
+            ' total of 120 give AC = 10, so the last line drops to 20 and the first stays at 100.
+            ' The lines hold unsigned amounts, so the difference is taken between sizes too.
+            If Math.Abs(TotalMerc) <> Math.Abs(TotLinha) Then
+                Dim AC As Decimal = Math.Abs(TotLinha) - Math.Abs(TotalMerc)
                 ' CountL starts at the index of the last line read from the database. When the
                 ' query returned no rows it is -2, so the loop does not run and the placeholder
                 ' line is never adjusted.

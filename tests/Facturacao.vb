@@ -264,7 +264,9 @@ Public Class Facturacao
                 Function(L) "INSERT INTO LinhaDocumento (IdDocumento, NumLinhaDoc, IdProduto, IvaLinhaDoc, CodIIvaLinhaDoc, DesProduto, QuantLinhaDoc, UnidLinhaDoc, LiquidoLinhaDoc) VALUES (8, " & L & ", 'x', 1, 'UN', 10);")) &
             Documento(9, 1, 1, 3, "2024-03-07", 147.6, 27.6) &
             "INSERT INTO LinhaDocumento VALUES (9, 1, 1, NULL, 'Parafuso', 10, 'UN', 100, 23, '');" &
-            "INSERT INTO LinhaDocumento VALUES (9, 2, 1, NULL, 'Parafuso', 3, 'UN', 30, 23, '')")
+            "INSERT INTO LinhaDocumento VALUES (9, 2, 1, NULL, 'Parafuso', 3, 'UN', 30, 23, '');" &
+            Documento(10, 1, 1, 4, "2024-03-08", 10, 0) & "UPDATE Documento SET CodIIvaDocumento = 'I2' WHERE IdDocumento = 10;" &
+            "INSERT INTO LinhaDocumento VALUES (10, 1, 2, NULL, 'Serviço', 1, 'UN', 10, 0, '')")
         Dim X As XDocument = Gerar(Abrir("FACT", "N", 2024, 3), Path.Combine(Saida, "linhas.xml"))
         Dim Linhas = Function(No As String) X.Descendants(NS & "Invoice").Single(Function(I) I.Element(NS & "InvoiceNo").Value = No).Elements(NS & "Line").ToArray()
         Dim Campos = Function(L As XElement) String.Join("|", {"ProductCode", "TaxType", "TaxCountryRegion", "TaxCode", "TaxExemptionCode"}.Select(Function(N) CStr(L.Descendants(NS & N).FirstOrDefault())))
@@ -277,6 +279,10 @@ Public Class Facturacao
         ' The header total wins: the last product line gives up the difference of 10.
         Assert.AreEqual({100, 20}, Linhas("FT A/3").Select(Function(L) Val(L.Element(NS & "CreditAmount").Value)).ToArray())
         Assert.AreEqual(6.667, Val(Linhas("FT A/3")(1).Element(NS & "UnitPrice").Value))
+        ' A credit note's negative line of 10 matches its header net of 10 and keeps its amount.
+        Assert.AreEqual(10, Val(Linhas("NC A/1")(0).Element(NS & "CreditAmount").Value))
+        ' A line without an exemption of its own takes the document's (a non-taxable kind).
+        Assert.AreEqual({"P:2|NS|PT|NS|M99"}, Linhas("FT A/4").Select(Campos).ToArray())
     End Sub
 
     <Test> Public Sub ClienteDoDocumento()
@@ -319,5 +325,12 @@ Public Class Facturacao
         Assert.IsNull(Gerar(F, Path.Combine(Saida, "recibo.xml")))
         Assert.AreEqual({"Existem recibos com valores por regularizar/em aberto..."}, Mensagens.ToArray())
         StringAssert.Contains("Recibo/Documento RG A/1 tem valores em aberto...", Texto(F, "Info"))
+        ' A receipt whose payment cannot be read stops the export; mended, the same window exports.
+        Sql("gestao", "UPDATE LiquidaCC SET ValorLiqCC = 123; UPDATE TIPOPAGAMENTO SET TpMeioPagamento = NULL")
+        Mensagens.Clear()
+        Assert.IsNull(Gerar(F, Path.Combine(Saida, "recibo.xml")))
+        StringAssert.StartsWith("Erro em Pag. Recibo:", Mensagens(0))
+        Sql("gestao", "UPDATE TIPOPAGAMENTO SET TpMeioPagamento = 13")
+        Assert.AreEqual({"RG A/1"}, Valores(Gerar(F, Path.Combine(Saida, "recibo.xml")), "PaymentRefNo"))
     End Sub
 End Class
