@@ -219,7 +219,7 @@ Partial Public Class frmSAFT
                     ' The query returns one row per settlement line, so one receipt spans several
                     ' rows. With And both sides are evaluated, so Read still advances after bOpen
                     ' turns False. bOpen is never reset, so after a failed PreencherPagRecibo no
-                    ' row of any later receipt is processed either.
+                    ' row of any later receipt is processed either, and the function fails.
                     Do While rsDb.Read And bOpen
 
                         ' ### Cria ddocumento cabeçalho ###
@@ -490,6 +490,7 @@ Partial Public Class frmSAFT
                                 'Preenche Pagamentos relacionados com o Recibo
                                 If Not PreencherPagRecibo(oPayment, Valor) Then
                                     bOpen = False
+                                    RET = False
                                 End If
 
                             End If
@@ -658,6 +659,8 @@ Partial Public Class frmSAFT
             RET = False
             MsgBox("Erro em Documento (RG)(" & Valor & "):" & exc.Message)
         End Try
+        ' After an error the reader must not stay open on the shared m_Conn.
+        If rsDb IsNot Nothing Then rsDb.Close()
 
         ' The result is False when any receipt did not balance, even though both UPDATEs have run.
         Return (RET And (Not IsEmpty))

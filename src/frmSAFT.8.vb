@@ -79,6 +79,8 @@ Partial Public Class frmSAFT
             Resp = False
             MsgBox("Erro em Pag. Recibo:" & ex.Message)
         End Try
+        ' After an error the reader must not stay open on m_ConnPag.
+        If rs IsNot Nothing Then rs.Close()
         PreencherPagRecibo = Resp
     End Function
 
