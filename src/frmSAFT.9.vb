@@ -112,9 +112,10 @@ Partial Public Class frmSAFT
         ' Rows inserted into the work table, used as the maximum of BarraN for that type.
         Dim InfoRecCount As Integer = 0
         ' The name is the prefix plus the current time to the second, for example
-        ' Z_TAB_SAFT_20240105143012. Two types handled within the same second get the same name,
-        ' so the table is dropped before SELECT INTO; that statement fails if the table already
-        ' exists. The drop's error is ignored when there is no table.
+        ' Z_TAB_SAFT_20240105143012. Each type first drops the previous type's table, which also
+        ' clears the name when two types are handled within the same second (SELECT INTO fails if
+        ' the table already exists); the last table is dropped on the way out, however the
+        ' function ends. The drop's error is ignored when there is no table.
         Dim NomeTabelaTmp As String = ""
 
         ' For each document type, a dated work table is filled with the latest status note per
@@ -149,7 +150,6 @@ Partial Public Class frmSAFT
 142:                .Value = .Value + 1
 144:                MostraValor(lblBarraV)
 146:            End With
-148:            NomeTabelaTmp = "Z_TAB_SAFT_" & Now().ToString("yyyyMMddHHmmss")
 150:            Try
 152:                TmpSQL = "DROP TABLE " & NomeTabelaTmp
 154:                sCMD.CommandText = TmpSQL
@@ -159,6 +159,7 @@ Partial Public Class frmSAFT
 162:            Catch ex As Exception
                     ' Não existe …
 164:            End Try
+148:            NomeTabelaTmp = "Z_TAB_SAFT_" & Now().ToString("yyyyMMddHHmmss")
 166:            TmpSQL = "SELECT IdDocumento AS IdDoc, " & _
                 " ISNULL((SELECT TOP 1 DESCST " & _
                 "  FROM INFOBASE As I" & _
@@ -277,7 +278,7 @@ Partial Public Class frmSAFT
 320:                        If Item Is Nothing Then
 322:                            ReDim Item(0)
 324:                        Else
-326:                            ReDim Preserve Item(Item.Length + 1)
+326:                            ReDim Preserve Item(Item.Length)
 328:                        End If
 330:                        Item(Item.Length - 1) = Cliente
 332:                    End If
@@ -414,7 +415,7 @@ Partial Public Class frmSAFT
 694:                If Docs.WorkDocument Is Nothing Then
 696:                    ReDim Docs.WorkDocument(0)
 702:                Else
-704:                    ReDim Preserve Docs.WorkDocument(Docs.WorkDocument.Length + 1)
+704:                    ReDim Preserve Docs.WorkDocument(Docs.WorkDocument.Length)
 706:                End If
 708:                Docs.WorkDocument(Docs.WorkDocument.Length - 1) = DocWD
 710:                VctExportados.Add(Documentos)
@@ -425,14 +426,6 @@ Partial Public Class frmSAFT
 
 752:        BarraN.Value = BarraN.Maximum
 754:        ClearValor(lblBarraN)
-756:        Try
-758:            TmpSQL = "DROP TABLE " & NomeTabelaTmp
-760:            sCMD.CommandText = TmpSQL
-762:            sCMD.CommandTimeout = TimeOutSQL
-764:            sCMD.CommandType = CommandType.Text
-766:            sCMD.ExecuteNonQuery()
-768:        Catch ex As Exception
-770:        End Try
 772:        If bInterrompe Then
 774:            Exit Function
 776:        End If
@@ -494,6 +487,17 @@ Partial Public Class frmSAFT
 882:    Catch ex As Exception
 884:        RetVal = False
 886:        MsgBox("Erro em Working Document(" & sourceKey & "):" & ex.Message)
+    Finally
+        ' After an error too, the reader leaves the shared m_Conn free for the drop and later steps.
+        If myRDR IsNot Nothing Then myRDR.Close()
+756:        Try
+758:            TmpSQL = "DROP TABLE " & NomeTabelaTmp
+760:            sCMD.CommandText = TmpSQL
+762:            sCMD.CommandTimeout = TimeOutSQL
+764:            sCMD.CommandType = CommandType.Text
+766:            sCMD.ExecuteNonQuery()
+768:        Catch ex As Exception
+770:        End Try
 902:    End Try
 
         ' retorno da função
