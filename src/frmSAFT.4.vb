@@ -117,8 +117,7 @@ Partial Public Class frmSAFT
             Continuar = True
 
             ' And does not short-circuit, so Read runs once more after PreencherDiario returns
-            ' False. A False stops the remaining journals, but PassouOK stays True and the
-            ' function still reports success.
+            ' False. A False stops the remaining journals, and the function reports failure.
             While rdX.Read() And Continuar
                 ' novo diario
                 NDiarios = NDiarios + 1
@@ -143,6 +142,7 @@ Partial Public Class frmSAFT
                 Continuar = PreencherDiario(Setup, Entradas, IdDiario, CodDiario, DescricaoDiario)
             End While
             rdX.Close()
+            If Not Continuar Then PassouOK = False
 
         Catch myExecutionException As SqlException
             PassouOK = False
@@ -154,6 +154,8 @@ Partial Public Class frmSAFT
             PassouOK = False
             MsgBox("Erro em Movimentos:" + myException.Message)
         End Try
+        ' After an error the reader must not stay open on the shared m_Conn.
+        If rdX IsNot Nothing Then rdX.Close()
 
         AddInfo("-------------------------------------------")
 
@@ -398,6 +400,7 @@ Partial Public Class frmSAFT
             If oDb.Falhou Then
                 MsgBox("FALHA CRIAR TABELA DE APOIO ENTIDADES:" + oDb.Mensagem)
                 PreencherPlanoContas = False
+                Links.Close()
                 Exit Function
             End If
         Catch myExecutionException As SqlException
@@ -425,6 +428,7 @@ Partial Public Class frmSAFT
         If oDb.Falhou Then
             MsgBox("FALHA AO GERAR TABELA DO PLANO DE CONTAS:" + oDb.Mensagem)
             PreencherPlanoContas = False
+            Links.Close()
             Exit Function
         End If
 
@@ -645,7 +649,6 @@ Partial Public Class frmSAFT
 
             Next alfa
 
-            Links.Close()
         Catch myExecutionException As SqlException
             PassouOK = False
             MsgBox("Erro SQL em Plano de Contas:" + myExecutionException.Message)
@@ -656,6 +659,9 @@ Partial Public Class frmSAFT
             PassouOK = False
             MsgBox("Erro no Plano de Contas:" + myException.Message)
         End Try
+        ' After an error too, the reader leaves the shared m_Conn free and Links is closed.
+        If rdX IsNot Nothing Then rdX.Close()
+        Links.Close()
 
         BarraV.Value = BarraV.Maximum
         ClearValor(lblBarraV)

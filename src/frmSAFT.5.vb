@@ -77,8 +77,8 @@ Partial Public Class frmSAFT
         " INNER JOIN TipoDocumento AS T ON M.IdTipoDoc = T.IdTipoDoc " & _
         " INNER JOIN Conta AS C ON M.CodConta = C.CodConta " & _
         " LEFT JOIN DocMovimento AS DC ON M.IdDoc = DC.IdDoc " & _
-        " LEFT JOIN Entidade AS ED ON ( DC.NIfEntDoc = ED.NifEnt AND DC.NIfEntDoc = ED.PaisEnt AND LEN(RTRIM(LTRIM(ED.NifEnt))) > 0  ) " & _
-        " LEFT JOIN Entidade AS EC ON ( C.NCtrConta = EC.NifEnt AND C.PaisConta = EC.PaisEnt AND LEN(RTRIM(LTRIM(ED.NifEnt))) > 0  ) " & _
+        " LEFT JOIN Entidade AS ED ON ( DC.NIfEntDoc = ED.NifEnt AND DC.PaisEntDoc = ED.PaisEnt AND LEN(RTRIM(LTRIM(ED.NifEnt))) > 0  ) " & _
+        " LEFT JOIN Entidade AS EC ON ( C.NCtrConta = EC.NifEnt AND C.PaisConta = EC.PaisEnt AND LEN(RTRIM(LTRIM(EC.NifEnt))) > 0  ) " & _
         " WHERE D.IdDiario = " & DiarioID.ToString & " AND M.MesMov >= 1 AND " & _
         " M.DataMov >= " & Rotinas.CVTextoSQL(sDataInf) & " AND M.DataMov <= " & Rotinas.CVTextoSQL(sDataSup) & " AND M.CodConta > '11' AND M.CodConta < 'zzz' "
 
@@ -129,9 +129,9 @@ Partial Public Class frmSAFT
           " INNER JOIN TipoDocumento AS T ON M.IdTipoDoc = T.IdTipoDoc " & _
           " INNER JOIN Conta AS C ON M.CodConta = C.CodConta " & _
           " LEFT JOIN DocMovimento AS DC ON M.IdDoc = DC.IdDoc " & _
-            " LEFT JOIN Entidade AS ED ON ( DC.NIfEntDoc = ED.NifEnt AND DC.NIfEntDoc = ED.PaisEnt AND LEN(RTRIM(LTRIM(ED.NifEnt))) > 0  " & _
+            " LEFT JOIN Entidade AS ED ON ( DC.NIfEntDoc = ED.NifEnt AND DC.PaisEntDoc = ED.PaisEnt AND LEN(RTRIM(LTRIM(ED.NifEnt))) > 0  " & _
             " ) " & _
-        " LEFT JOIN Entidade AS EC ON ( C.NCtrConta = EC.NifEnt AND C.PaisConta = EC.PaisEnt AND LEN(RTRIM(LTRIM(ED.NifEnt))) > 0 " & _
+        " LEFT JOIN Entidade AS EC ON ( C.NCtrConta = EC.NifEnt AND C.PaisConta = EC.PaisEnt AND LEN(RTRIM(LTRIM(EC.NifEnt))) > 0 " & _
             " ) " & _
             " WHERE D.IdDiario = " & DiarioID.ToString & " AND M.MesMov >= 1 AND " & _
             " M.DataMov >= " & Rotinas.CVTextoSQL(sDataInf) & " AND M.DataMov <= " & Rotinas.CVTextoSQL(sDataSup) & " AND M.CodConta > '11' AND M.CodConta < 'zzz' " & _
@@ -183,7 +183,7 @@ Partial Public Class frmSAFT
                             If .Transaction Is Nothing Then
                                 ReDim .Transaction(0)
                             Else
-                                ReDim Preserve .Transaction(.Transaction.Length + 1)
+                                ReDim Preserve .Transaction(.Transaction.Length)
                             End If
                             .Transaction(.Transaction.Length - 1) = DocTransaction
                         End With
@@ -285,8 +285,8 @@ Partial Public Class frmSAFT
                                 ' and country.
                                 Iden = CInt("" & Reader.GetValue(Reader.GetOrdinal("IdEntConta")))
                                 If Iden > 0 Then
-                                    TmpEntidade.TaxID = "" & Reader.GetValue(Reader.GetOrdinal("DocTaxID"))
-                                    TmpEntidade.Country = "" & Reader.GetValue(Reader.GetOrdinal("DocCountry"))
+                                    TmpEntidade.TaxID = "" & Reader.GetValue(Reader.GetOrdinal("NifEnt"))
+                                    TmpEntidade.Country = "" & Reader.GetValue(Reader.GetOrdinal("PaisEnt"))
                                     TmpEntidade.CompanyName = "" & Reader.GetValue(Reader.GetOrdinal("NomeEnt"))
                                     TmpEntidade.AddressDetail = "" & Reader.GetValue(Reader.GetOrdinal("MoraEnt"))
                                     TmpEntidade.City = "" & Reader.GetValue(Reader.GetOrdinal("LocaEnt"))
@@ -367,7 +367,7 @@ Partial Public Class frmSAFT
                         If DocTransaction.Lines.DebitLine Is Nothing Then
                             ReDim Preserve DocTransaction.Lines.DebitLine(0)
                         Else
-                            ReDim Preserve DocTransaction.Lines.DebitLine(DocTransaction.Lines.DebitLine.Length + 1)
+                            ReDim Preserve DocTransaction.Lines.DebitLine(DocTransaction.Lines.DebitLine.Length)
                         End If
 
                         DocTransaction.Lines.DebitLine(DocTransaction.Lines.DebitLine.Length - 1) = New GeneralLedgerEntriesJournalTransactionLinesDebitLine
@@ -385,7 +385,7 @@ Partial Public Class frmSAFT
                         If DocTransaction.Lines.CreditLine Is Nothing Then
                             ReDim Preserve DocTransaction.Lines.CreditLine(0)
                         Else
-                            ReDim Preserve DocTransaction.Lines.CreditLine(DocTransaction.Lines.CreditLine.Length + 1)
+                            ReDim Preserve DocTransaction.Lines.CreditLine(DocTransaction.Lines.CreditLine.Length)
                         End If
 
                         DocTransaction.Lines.CreditLine(DocTransaction.Lines.CreditLine.Length - 1) = New GeneralLedgerEntriesJournalTransactionLinesCreditLine
@@ -401,7 +401,7 @@ Partial Public Class frmSAFT
                     If .Transaction Is Nothing Then
                         ReDim .Transaction(0)
                     Else
-                        ReDim Preserve .Transaction(.Transaction.Length + 1)
+                        ReDim Preserve .Transaction(.Transaction.Length)
                     End If
                     .Transaction(.Transaction.Length - 1) = DocTransaction
                 End With
@@ -416,12 +416,13 @@ Partial Public Class frmSAFT
             If Entrada.Journal Is Nothing Then
                 ReDim Entrada.Journal(0)
             Else
-                ReDim Preserve Entrada.Journal(Entrada.Journal.Length + 1)
+                ReDim Preserve Entrada.Journal(Entrada.Journal.Length)
             End If
             Entrada.Journal(Entrada.Journal.Length - 1) = RecebeEntrada
 
         Catch ex As SqlException
             PreencherDiario = False
+            If Reader IsNot Nothing Then Reader.Close()
             MsgBox("Erro SQL em Linhas Movimentos:" & ex.Message)
         Catch dex As DataException
             PreencherDiario = False

@@ -57,18 +57,35 @@ Public Class Contabilidade
                              Id, Diario, Tipo, Doc, Num, Mes, Data, Cod, Deb, Cre, Nif)
     End Function
 
+    Private Shared ReadOnly Nomes As String() = {"m_Conn", "m_ConnLin", "m_ConnPag", "m_ConnProc"}
+
+    ''' <summary>Exports once from a new window (Preparar), then closes its connections.</summary>
+    Private Function Exportar(ByVal Tax As String) As XDocument
+        Dim F As frmSAFT = Preparar(Tax)
+        Try
+            Return Gerar(F)
+        Finally
+            Fechar(F)
+        End Try
+    End Function
+
+    Private Shared Sub Fechar(ByVal F As frmSAFT)
+        For Each N As String In Nomes
+            CType(Campo(F, N), SqlConnection).Close()
+        Next
+    End Sub
+
     ''' <summary>
     ''' Opens the window in CTB mode, then puts it behind the licence check as Iniciar would with
     ''' accepted company data (SAFTv6.txt read with Sempre, the four connections, the document types),
-    ''' sets the period January to March 2024 and clicks btn_Saft; returns the file read back.
+    ''' and sets the period January to March 2024.
     ''' </summary>
-    Private Function Exportar(ByVal Tax As String) As XDocument
+    Private Function Preparar(ByVal Tax As String) As frmSAFT
         Dim F As frmSAFT = Abrir("CTB", "", 2024, 3, Tax)
         Dim L As New ClsRead(Ligacao("contabilidade"), "CTB", Saida)
         L.Sempre = True
         Assert.IsTrue(L.ReadFile())
         Definir(F, "dados", L)
-        Dim Nomes As String() = {"m_Conn", "m_ConnLin", "m_ConnPag", "m_ConnProc"}
         For Each N As String In Nomes
             Dim C As New SqlConnection(Ligacao("contabilidade"))
             C.Open()
@@ -79,16 +96,18 @@ Public Class Contabilidade
         Assert.AreEqual({"FT:Anexo I/O", "FF:Anexo P", "OP:"}, Tipos.Items.Cast(Of ListViewItem).Select(Function(I) I.Text & ":" & I.SubItems(2).Text).ToArray())
         CType(Campo(F, "DoDia"), DateTimePicker).Value = New Date(2024, 1, 1)
         CType(Campo(F, "AoDia"), DateTimePicker).Value = New Date(2024, 3, 15)
+        Return F
+    End Function
+
+    ''' <summary>Clicks btn_Saft; returns the file read back, or Nothing when none was written.</summary>
+    Private Function Gerar(ByVal F As frmSAFT) As XDocument
         Dim Ficheiro As String = Path.Combine(Saida, "ctb.xml")
         File.Delete(Ficheiro)
         CType(Campo(F, "NomeFile"), Label).Text = Ficheiro
         Mensagens.Clear()
         Clicar(F, "btn_Saft")
-        For Each N As String In Nomes
-            CType(Campo(F, N), SqlConnection).Close()
-        Next
         Esperar(Function() Mensagens.Count > 0, 5)
-        Return XDocument.Load(Ficheiro)
+        Return If(File.Exists(Ficheiro), XDocument.Load(Ficheiro), Nothing)
     End Function
 
     Private Shared Function Valores(ByVal X As XContainer, ByVal Nome As String) As String()
@@ -189,6 +208,41 @@ Public Class Contabilidade
         Assert.AreEqual({"Ficheiro gerado mas com erro(s) no(s) Nif(s)..."}, Mensagens.ToArray())
         Assert.AreEqual("O", Valores(X, "TaxonomyReference")(0))
         Assert.AreEqual({"1"}, Valores(X, "TaxonomyCode").Distinct().ToArray())
+    End Sub
+
+    <Test> Public Sub EntidadesDosMovimentos()
+        ' A customer document whose NIF and country are an Entidade's, on an account of another
+        ' entity; a movement without document on a customer account whose entity is in Entidade.
+        Sql("contabilidade", "INSERT INTO Entidade VALUES (2, '300400500', 'PT', 'Terceiro, Lda', 'Rua T, 3', 'Faro', '8000-001');" &
+            "INSERT INTO Entidade VALUES (3, '700300400', 'PT', 'Parado, SA', 'Rua P, 7', 'Beja', '7800-001');" &
+            "INSERT INTO DocMovimento VALUES (3, '2024-03-01', '2024-03-02', '300400500', 'PT', 'FT A/2');" &
+            Movimento(12, 1, 1, "3", 2, 3, "2024-03-02", "2111", 10, 0, "") & Movimento(13, 1, 1, "3", 2, 3, "2024-03-02", "711", 0, 10, "") &
+            Movimento(14, 1, 1, "NULL", 3, 3, "2024-03-03", "2121", 5, 0, "") & Movimento(15, 1, 1, "NULL", 3, 3, "2024-03-03", "711", 0, 5, ""))
+        Dim X As XDocument = Exportar("T1")
+        Assert.AreEqual({"Fim de exportação SAF-T(PT)"}, Mensagens.ToArray())
+        Dim Clientes = X.Descendants(NS & "Customer").ToDictionary(Function(C) C.Element(NS & "CustomerID").Value, Function(C) C.Element(NS & "CustomerTaxID").Value & " " & C.Element(NS & "CompanyName").Value)
+        Dim Cliente = Function(Transacao As String) Clientes(X.Descendants(NS & "Transaction").Single(Function(T) T.Element(NS & "TransactionID").Value = Transacao).Element(NS & "CustomerID").Value)
+        Assert.AreEqual("300400500 Terceiro, Lda", Cliente("2024-03-01 VD FT2"))
+        Assert.AreEqual("700300400 Parado, SA", Cliente("2024-03-03 VD FT3"))
+    End Sub
+
+    <Test> Public Sub DiarioOuContaIlegivel()
+        ' A journal whose movement cannot be read stops the export: no file without its movements.
+        Sql("contabilidade", "UPDATE Movimento SET InsertDate = NULL WHERE IdMov = 1")
+        Assert.IsNull(Exportar("T1"))
+        StringAssert.StartsWith("Erro em Linhas Movimentos:", Mensagens(0))
+        ' An account without a type stops it too; mended, the same window exports.
+        Sql("contabilidade", "UPDATE Movimento SET InsertDate = '2024-02-10 10:00:00' WHERE IdMov = 1; UPDATE Conta SET TipoConta = NULL WHERE CodConta = '622'")
+        Dim F As frmSAFT = Preparar("T1")
+        Try
+            Assert.IsNull(Gerar(F))
+            StringAssert.StartsWith("Erro no Plano de Contas:", Mensagens(0))
+            Sql("contabilidade", "UPDATE Conta SET TipoConta = 2 WHERE CodConta = '622'")
+            Assert.IsNotNull(Gerar(F))
+            Assert.AreEqual({"Fim de exportação SAF-T(PT)"}, Mensagens.ToArray())
+        Finally
+            Fechar(F)
+        End Try
     End Sub
 
     <Test> Public Sub DefinicoesDaContabilidade()
