@@ -112,8 +112,11 @@ Partial Public Class frmSAFT
             End Using
 
         Catch exc1 As Exception
-            DisplayResults(String.Format("Erro enquanto compactava : {0}", exc1.Message))
-            ConcluirFaseFinal()
+            ' The worker thread may not touch the window: the end is handed over to its thread.
+            Me.Invoke(New MethodInvoker(Sub()
+                                            DisplayResults(String.Format("Erro enquanto compactava : {0}", exc1.Message))
+                                            ConcluirFaseFinal()
+                                        End Sub))
         End Try
 
     End Sub
@@ -519,7 +522,7 @@ Partial Public Class frmSAFT
                             bOK = ProcessarRespostaXML(MyMsg, DoArq, MyDirServidor, FileResposta)
                         Else
                             Me.Focus()
-                            MyMsg = "Falha ao iniciar o processo de envio (Erro nº" & .ExitCode.ToString & ")..."
+                            MyMsg = "Falha ao iniciar o processo de envio..."
                             AddInfo(MyMsg)
                             bOK = False
                         End If
@@ -531,6 +534,11 @@ Partial Public Class frmSAFT
                     AddInfo(MyMsg)
                 End Try
             End If
+            ' The batch file holds the portal password, so it does not outlive the run.
+            Try
+                System.IO.File.Delete(DoBat)
+            Catch ex As Exception
+            End Try
 
         End If
 
@@ -607,10 +615,11 @@ Partial Public Class frmSAFT
                 '<dataProcessamento>19122017</dataProcessamento>
                 Dim m_WarnAT As String = Rotinas.GetValueXML("idFicheiro", FileXML) & ""
                 ' These tags are converted without a check. A missing or empty tag makes CInt or
-                ' CDec throw, and the exception reaches the Catch in EnviarFicheiroParaAT.
+                ' Decimal.Parse throw, and the exception reaches the Catch in EnviarFicheiroParaAT.
+                ' AT writes its totals with a dot, whatever the machine's culture.
                 Dim m_NumFTs As Integer = CInt(Rotinas.GetValueXML("totalFaturas", FileXML) & "")
-                Dim m_TotalDebitosAT As Decimal = CDec(Rotinas.GetValueXML("totalDebitos", FileXML) & "")
-                Dim m_TotalCreditosAT As Decimal = CDec(Rotinas.GetValueXML("totalCreditos", FileXML) & "")
+                Dim m_TotalDebitosAT As Decimal = Decimal.Parse(Rotinas.GetValueXML("totalDebitos", FileXML) & "", Globalization.CultureInfo.InvariantCulture)
+                Dim m_TotalCreditosAT As Decimal = Decimal.Parse(Rotinas.GetValueXML("totalCreditos", FileXML) & "", Globalization.CultureInfo.InvariantCulture)
                 ' Only real submissions are recorded. Validation and test runs are not stored, but
                 ' the last stored submission is still shown below.
                 If (Not chkValidar.Checked) And (Not chkTeste.Checked) Then
@@ -631,10 +640,12 @@ Partial Public Class frmSAFT
                 ' The backup name comes from the SAFT file name. For example, "C:\saft\SAFT.XML"
                 ' becomes "C:\saft\SAFT_resposta.xml". ".XML" is lowered first so that both cases
                 ' get the suffix. Replace changes every occurrence in the path, the copy
-                ' overwrites an existing file, and a failure is ignored.
+                ' overwrites an existing file, and a failure is ignored. A name without ".xml"
+                ' gets the suffix at its end, so the SAFT file itself is never overwritten.
                 sFicheiroDir = sFileXML
                 sFicheiroDir = sFicheiroDir.Replace(".XML", ".xml")
                 sFicheiroDir = sFicheiroDir.Replace(".xml", "_resposta.xml")
+                If sFicheiroDir = sFileXML Then sFicheiroDir &= "_resposta.xml"
                 System.IO.File.Copy(sFileResp, sFicheiroDir, True)
             Catch ex As Exception
             End Try

@@ -31,6 +31,16 @@ Public Class Envio
             Z("zip.xml").Extract(Conteudo)
             Assert.AreEqual(File.ReadAllBytes(Ficheiro), Conteudo.ToArray())
         End Using
+        ' A zip that cannot be saved (a folder stands in its place) ends on the window's thread.
+        Directory.CreateDirectory(Path.Combine(Saida, "zipfalha.zip"))
+        Control.CheckForIllegalCrossThreadCalls = True
+        Try
+            Exportar(F, Path.Combine(Saida, "zipfalha.xml"), True, False)
+        Finally
+            Control.CheckForIllegalCrossThreadCalls = False
+        End Try
+        StringAssert.StartsWith("3 Documento(s) Vendas Exportado(s)", Mensagens.Single())
+        StringAssert.StartsWith("Erro enquanto compactava : ", Texto(F, "Info"))
     End Sub
 
     <Test> Public Sub EnvioPorEmail()
@@ -88,6 +98,19 @@ Public Class Envio
         Assert.AreEqual("Falha ao enviar SAFT: " & vbCrLf & "Erro nº -3 - NIF ou senha inválidos", Responder("<code>-3</code><error>NIF ou senha inválidos</error>"))
         StringAssert.StartsWith("Ficheiro de resposta não existe...", Responder(Nothing))
         Assert.AreEqual(1, Valor("gestao", "SELECT COUNT(*) FROM SAFTEnvioAT"))
+        ' AT's totals keep their dot under a culture with a decimal comma.
+        CType(Campo(F, "chkTeste"), CheckBox).Checked = False
+        Dim Cultura As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("pt-PT")
+        Try
+            StringAssert.StartsWith("OK ", Responder(Aceite))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = Cultura
+        End Try
+        Assert.AreEqual(2, Valor("gestao", "SELECT COUNT(*) FROM SAFTEnvioAT WHERE TotDebEnvio = 13278.49"))
+        ' Sending leaves no batch file with the portal password behind (Mono cannot start it).
+        Assert.IsFalse(Chamar(F, "EnviarFicheiroParaAT"))
+        Assert.IsFalse(File.Exists("DoEnvioAT.bat"))
     End Sub
 
     <Test> Public Sub InterromperEFechar()
