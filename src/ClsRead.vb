@@ -254,7 +254,7 @@ Public Class ClsRead
         '
         Dim sLine As String = ""
 
-        Dim f As FileStream
+        Dim f As FileStream = Nothing
         '
         Dim r As StreamReader
         '
@@ -279,12 +279,12 @@ Public Class ClsRead
             m_Versao = "2024.1.1"
 
             While r.Peek() > -1
-                ' A line must have at least 3 characters, and a line with "=" at index 2 must have
-                ' at least 14. Shorter lines raise an exception that is not an IOException, so it
-                ' leaves this method uncaught.
+                ' Lines shorter than 3 characters, blank ones included, are skipped. A line with
+                ' "=" at index 2 must have at least 14; a shorter one, like a bad year, ends the
+                ' read with an error.
                 sLine = r.ReadLine
                 'le linha a linha (tem de ser linha a linha)
-                If sLine.Substring(2, 1) = "=" Then
+                If sLine.Length > 2 AndAlso sLine.Substring(2, 1) = "=" Then
                     'os 2 primeiros bytes caracterizam a informação da linha 
                     sDriver = sLine.Substring(0, 2)
                     ' Layout example: "01=ABCDEFGHIJ Empresa" gives the driver "01", the
@@ -325,8 +325,8 @@ Public Class ClsRead
                             Case "98"
                                 m_Versao = sResto.Trim
                             Case "99"
-                                ' A non-numeric year throws from CInt, and that exception is not
-                                ' caught here.
+                                ' A non-numeric year throws from CInt, and the read ends with an
+                                ' error.
                                 m_AnoCTB = CInt(sResto.Trim)
                         End Select
 
@@ -340,13 +340,13 @@ Public Class ClsRead
 
                 End If
             End While
-            f.Close()
             '
-        Catch ex As IOException
+        Catch ex As Exception
 
             m_Mensagem = "ERRO AO ABRIR SAFTv6.txt >" & ex.Message
             lret = False
         End Try
+        If f IsNot Nothing Then f.Close()
         ReadFile = lret
     End Function
 
@@ -549,6 +549,8 @@ Public Class ClsRead
             lRet = False
             m_Mensagem = "Carregar parametros:" & ex.Message
         End Try
+        ' Closing the connection also closes a reader an error left open.
+        cn.Close()
 
         GetDadosFACT = lRet
 

@@ -82,6 +82,7 @@ Partial Public Class frmSAFT
             ' A failed load is reported on the company label rather than raised. The list keeps
             ' whatever rows were added before the error.
             lblEmpresa.Text = lblEmpresa.Text & vbNewLine & "ERRO: " & ex.Message
+            If newRead IsNot Nothing Then newRead.Close()
         End Try
 
     End Sub

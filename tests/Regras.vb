@@ -101,13 +101,13 @@ Public Class Regras
         File.WriteAllLines(Path.Combine(Dir, "SAFTv6.txt"), {
             "01=ABCDEFGHIJ Empresa Teste, Lda", "02=ABCDEFGHIJ Rua A, 1", "03=ABCDEFGHIJ Porto",
             "04=ABCDEFGHIJ 4000-001", "05=ABCDEFGHIJ 500 100 200", "08=ABCDEFGHIJ 1Loja 2",
-            "# comentário", "99=ABCDEFGHIJ 2023"})
+            "# comentário", "", "99=ABCDEFGHIJ 2023"})
         ' The licence check: no line's security code is accepted.
         Dim L As New ClsRead("", "ctb", Dir)
         Assert.IsFalse(L.GetDados())
         Assert.AreEqual("Valores da Empresa Inválidos.", L.Mensagem)
         Assert.AreEqual("", L.Empresa)
-        ' Behind the check every field is read.
+        ' Behind the check every field is read; a blank line is passed over.
         L = New ClsRead("", "CTB", Dir)
         L.Sempre = True
         Assert.IsTrue(L.ReadFile())
