@@ -110,6 +110,8 @@ Partial Public Class frmSAFT
         Catch ex As Exception
             MsgBox("Erro em Produtos:" & ex.Message)
             Return False
+        Finally
+            If Rdr IsNot Nothing Then Rdr.Close()
         End Try
         Return True
     End Function
@@ -180,6 +182,8 @@ Partial Public Class frmSAFT
         Catch ex As Exception
             MsgBox("Erro em Clientes:" & ex.Message)
             Return False
+        Finally
+            If Rdr IsNot Nothing Then Rdr.Close()
         End Try
         Return True
     End Function
@@ -413,6 +417,8 @@ Partial Public Class frmSAFT
         Catch ex As Exception
             MsgBox("Erro em Documentos(" & sourceKey & "):" & ex.Message)
             Return False
+        Finally
+            If Rdr IsNot Nothing Then Rdr.Close()
         End Try
         Return True
     End Function
@@ -535,6 +541,8 @@ Partial Public Class frmSAFT
         Catch ex As Exception
             MsgBox("Erro em Guias(" & sourceKey & "):" & ex.Message)
             Return False
+        Finally
+            If Rdr IsNot Nothing Then Rdr.Close()
         End Try
         Return True
     End Function

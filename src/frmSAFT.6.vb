@@ -161,6 +161,7 @@ Partial Public Class frmSAFT
         Catch ex As Exception
             ' Only a failure of this query reaches here, and it leaves bRet False.
             lblEmpresa.Text &= vbCrLf & "ERRO: " & ex.Message
+            If dReader IsNot Nothing Then dReader.Close()
         End Try
 
         If bRet = False Then
@@ -428,6 +429,8 @@ Partial Public Class frmSAFT
             AddInfo("Erro a pesquisar Fornecedor(" & ex.Message & ")")
             bRet = False
         End Try
+        ' After an error the reader must not stay open on the shared m_Conn.
+        If dReader IsNot Nothing Then dReader.Close()
 
         '------------------------------------------------------------------------
         ' Chamar a rotina de criação do XML (ficheiro)
@@ -865,6 +868,7 @@ Partial Public Class frmSAFT
         Catch ex As Exception
             AddInfo("PRODUTOS ERRO: " & ex.Message)
             bRet = False
+            If dReader IsNot Nothing Then dReader.Close()
         End Try
 
         Return bRet
