@@ -231,7 +231,7 @@ Public Class Contabilidade
         Sql("contabilidade", "UPDATE Movimento SET InsertDate = NULL WHERE IdMov = 1")
         Assert.IsNull(Exportar("T1"))
         StringAssert.StartsWith("Erro em Linhas Movimentos:", Mensagens(0))
-        ' An account without a type stops it too; mended, the same window exports.
+        ' An account without a type stops it too; put right, it exports from the same window.
         Sql("contabilidade", "UPDATE Movimento SET InsertDate = '2024-02-10 10:00:00' WHERE IdMov = 1; UPDATE Conta SET TipoConta = NULL WHERE CodConta = '622'")
         Dim F As frmSAFT = Preparar("T1")
         Try

@@ -325,7 +325,7 @@ Public Class Facturacao
         Assert.IsNull(Gerar(F, Path.Combine(Saida, "recibo.xml")))
         Assert.AreEqual({"Existem recibos com valores por regularizar/em aberto..."}, Mensagens.ToArray())
         StringAssert.Contains("Recibo/Documento RG A/1 tem valores em aberto...", Texto(F, "Info"))
-        ' A receipt whose payment cannot be read stops the export; mended, the same window exports.
+        ' A receipt whose payment cannot be read stops the export; put right, it exports from the same window.
         Sql("gestao", "UPDATE LiquidaCC SET ValorLiqCC = 123; UPDATE TIPOPAGAMENTO SET TpMeioPagamento = NULL")
         Mensagens.Clear()
         Assert.IsNull(Gerar(F, Path.Combine(Saida, "recibo.xml")))
