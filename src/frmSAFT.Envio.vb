@@ -439,7 +439,7 @@ Partial Public Class frmSAFT
         InserirEntContabilidade = MyID
     End Function
 
-    Private Sub Button1_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ExecutarDoJava(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Try
             Shell("dojava.bat", AppWinStyle.MaximizedFocus, True)
             Me.Focus()

@@ -152,7 +152,7 @@ Partial Public Class frmSAFT
     ''' The suggested name uses year and month for a monthly summary and only the AoDia year
     ''' otherwise. Self-billing files carry "AF_$$$_" where other files carry the NIF.
     ''' </summary>
-    Private Sub Button3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btn_File.Click
+    Private Sub btn_File_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btn_File.Click
 
         With oSaveFile
 
@@ -194,7 +194,7 @@ Partial Public Class frmSAFT
 
     End Sub
 
-    Private Sub Button4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btn_Saft.Click
+    Private Sub btn_Saft_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btn_Saft.Click
 
         Dim bGerarXml As Boolean
 
@@ -264,7 +264,7 @@ Partial Public Class frmSAFT
 
     End Sub
 
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btn_Close.Click
+    Private Sub btn_Close_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btn_Close.Click
         ' While bWorkNow is set, Close acts as cancel. It only sets bInterrompe and the form stays
         ' open.
         If bWorkNow Then

@@ -844,7 +844,7 @@ Partial Public Class frmSAFT
         Return
     End Sub
 
-    Private Sub Form1_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmSAFT_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' Iniciar re-enables these buttons once setup has run.
         btn_Close.Enabled = False
         btn_File.Enabled = False
