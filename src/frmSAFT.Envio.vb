@@ -36,7 +36,7 @@ Partial Public Class frmSAFT
         End With
     End Sub
 
-#Region "ph1_ZipFile"
+#Region "ZipFile"
     Private Sub ExecutarCriarZIP()
         Dim i_ZipOk As Boolean
         ' The flag is cleared so that the outcome of a previous run cannot reach
@@ -193,15 +193,14 @@ Partial Public Class frmSAFT
                 ' halvings are counted. For example, 6,000,000,000 bytes halves twice to
                 ' 1,500,000,000, giving factor 2. Bytes read are then shifted right by the same
                 ' factor.
-                Dim m_Mask As Int64 = 2147483647
                 Me._progress2MaxFactor = 0
 
-                While (TotalBytesToTransfer > m_Mask)
+                While (TotalBytesToTransfer > Int32.MaxValue)
                     TotalBytesToTransfer /= 2
                     Me._progress2MaxFactor += 1
                 End While
 
-                If CInt(TotalBytesToTransfer) < 0 Then TotalBytesToTransfer = TotalBytesToTransfer * -1
+                If TotalBytesToTransfer < 0 Then TotalBytesToTransfer = TotalBytesToTransfer * -1
                 BarraV.Maximum = CType(TotalBytesToTransfer, System.Int32)
             End If
             _LastFileCompress = e.CurrentEntry.FileName
@@ -613,17 +612,17 @@ Partial Public Class frmSAFT
                 '<totalCreditosMoedaEstrangeira/>
                 '<dataEntrada>19122017</dataEntrada>
                 '<dataProcessamento>19122017</dataProcessamento>
-                Dim m_WarnAT As String = Rotinas.GetValueXML("idFicheiro", FileXML) & ""
+                Dim IdFicheiroAT As String = Rotinas.GetValueXML("idFicheiro", FileXML) & ""
                 ' These tags are converted without a check. A missing or empty tag makes CInt or
                 ' Decimal.Parse throw, and the exception reaches the Catch in EnviarFicheiroParaAT.
                 ' AT writes its totals with a dot, whatever the machine's culture.
-                Dim m_NumFTs As Integer = CInt(Rotinas.GetValueXML("totalFaturas", FileXML) & "")
-                Dim m_TotalDebitosAT As Decimal = Decimal.Parse(Rotinas.GetValueXML("totalDebitos", FileXML) & "", Globalization.CultureInfo.InvariantCulture)
-                Dim m_TotalCreditosAT As Decimal = Decimal.Parse(Rotinas.GetValueXML("totalCreditos", FileXML) & "", Globalization.CultureInfo.InvariantCulture)
+                Dim NumFTs As Integer = CInt(Rotinas.GetValueXML("totalFaturas", FileXML) & "")
+                Dim TotalDebitosAT As Decimal = Decimal.Parse(Rotinas.GetValueXML("totalDebitos", FileXML) & "", Globalization.CultureInfo.InvariantCulture)
+                Dim TotalCreditosAT As Decimal = Decimal.Parse(Rotinas.GetValueXML("totalCreditos", FileXML) & "", Globalization.CultureInfo.InvariantCulture)
                 ' Only real submissions are recorded. Validation and test runs are not stored, but
                 ' the last stored submission is still shown below.
                 If (Not chkValidar.Checked) And (Not chkTeste.Checked) Then
-                    RegistarEnvioAT(sResp, m_WarnAT, m_NumFTs, m_TotalDebitosAT, m_TotalCreditosAT, sAvisoCs, sFileXML)
+                    RegistarEnvioAT(sResp, IdFicheiroAT, NumFTs, TotalDebitosAT, TotalCreditosAT, sAvisoCs, sFileXML)
                 End If
                 LblMsg.Text = ObterUltimoEnvioAT()
             Else
@@ -718,7 +717,6 @@ Partial Public Class frmSAFT
                         "CONVERT(NVARCHAR(19), GetDate(), 120), " & _
                         "@NIF, @Ano, @Mes, @IdAT, @File, @NumFTs, @Debito, @Credito, @MsgAT)"
 
-            Dim m_IdLogin As Long
             oCmd.CommandText = Cmd
             oCmd.CommandType = CommandType.Text
             oCmd.CommandTimeout = iTmOut
@@ -734,8 +732,7 @@ Partial Public Class frmSAFT
             oCmd.Parameters.AddWithValue("@Debito", vDebito)
             oCmd.Parameters.AddWithValue("@Credito", vCredito)
             oCmd.Parameters.AddWithValue("@MsgAT", If(MsgAT, ""))
-            ' ExecuteNonQuery returns the number of affected rows, not the new IdEnvioAT.
-            m_IdLogin = oCmd.ExecuteNonQuery
+            oCmd.ExecuteNonQuery()
             bOK = True
         Catch ex As Exception
             bOK = False
