@@ -11,24 +11,23 @@ Imports SAFTv302.Cyraren
 Partial Public Class frmSAFT
     Inherits System.Windows.Forms.Form
 
-#Region "Inicializause da Data"
+#Region "Inicialização da Data"
 
     Private Sub LoadDocumentosCTB()
 
         Dim newRead As SqlDataReader = Nothing
         Dim nTimeOut As Integer
 
-        Dim newContaClie As New SqlConnectionStringBuilder(m_Connect)
+        Dim ConstrString As New SqlConnectionStringBuilder(m_Connect)
         ' Connect Timeout is read from the connection string and reused as the command timeout.
         ' The indexer returns the builder's default when the string sets none, and the text is
         ' converted back to Integer on assignment.
-        nTimeOut = "" & newContaClie("Connect Timeout")
+        nTimeOut = "" & ConstrString("Connect Timeout")
 
         Dim SQLCmd As SqlCommand = m_Conn.CreateCommand
         Dim Codigo As String = ""
         Dim Designacao As String = ""
         Dim TipoSAFT As String = ""
-        Dim Conta() As String = New String(1) {}
 
         Dim sSql As String = "SELECT CodTipoDoc as Codigo, DescTipoDoc as Designacao, " & _
                              " CASE SaftTipoDoc " & _
@@ -636,9 +635,6 @@ Partial Public Class frmSAFT
             End If
 
         End With
-
-
-ETAPA_FINAL:
 
         'Converter o objecto AuditFile para XML
         'Serializar o Objecto para o Ficheiro de Output... 

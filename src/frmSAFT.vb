@@ -58,7 +58,7 @@ Partial Public Class frmSAFT
     Private ListaEnt As TypeFichaEntidade()
     Private iCountEnt As Long
     Dim m_LeftPai As Integer
-    Dim m_ToptPai As Integer
+    Dim m_TopPai As Integer
     Dim m_WidthPai As Integer
     Dim m_HeightPai As Integer
 
@@ -749,7 +749,7 @@ Partial Public Class frmSAFT
         InitializeComponent()
         m_Connect = sConnect
         m_LeftPai = vleft
-        m_ToptPai = vTop
+        m_TopPai = vTop
         m_WidthPai = vWidth
         m_HeightPai = vHeight
         ' The title shows Major.Minor.Build, and Revision is dropped.
@@ -841,7 +841,6 @@ Partial Public Class frmSAFT
 
         chkValidar.Visible = False
         chkTeste.Visible = False
-        Return
     End Sub
 
     Private Sub frmSAFT_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
@@ -852,9 +851,9 @@ Partial Public Class frmSAFT
         ' A sum of zero, as when all four values are 0, keeps the designer position. Otherwise the
         ' form is centred over the given rectangle: Left 100, width 800 and a form 400 wide give
         ' Left = 100 + 400 \ 2 = 300.
-        If m_LeftPai + m_ToptPai + m_WidthPai + m_HeightPai <> 0 Then
+        If m_LeftPai + m_TopPai + m_WidthPai + m_HeightPai <> 0 Then
             Left = m_LeftPai + (m_WidthPai - Width) \ 2
-            Top = m_ToptPai + (m_HeightPai - Height) \ 2
+            Top = m_TopPai + (m_HeightPai - Height) \ 2
         End If
         Tm_Load.Enabled = True
     End Sub
@@ -1033,7 +1032,6 @@ Partial Public Class frmSAFT
         Dim CodDoc As String = ""
         Dim DesgDoc As String = ""
         Dim TipoSaft As String = ""
-        Dim InList = New String(1) {}
 
 
         ' The SAFT column only labels SAFTTipoDoc values. Codes missing from the CASE show an
@@ -1088,9 +1086,9 @@ Partial Public Class frmSAFT
             While dr.Read()
                 ' Concatenating with "" turns a DBNull column into an empty string instead of
                 ' throwing.
-                CodDoc = CStr("" & dr.GetValue(dr.GetOrdinal("Codigo"))) & ""
-                DesgDoc = CStr("" & dr.GetValue(dr.GetOrdinal("Designacao"))) & ""
-                TipoSaft = CStr("" & dr.GetValue(dr.GetOrdinal("SAFT"))) & ""
+                CodDoc = "" & dr.GetValue(dr.GetOrdinal("Codigo"))
+                DesgDoc = "" & dr.GetValue(dr.GetOrdinal("Designacao"))
+                TipoSaft = "" & dr.GetValue(dr.GetOrdinal("SAFT"))
 
                 LstVitm = New ListViewItem()
                 LstVitm.Text = CodDoc
