@@ -7,10 +7,6 @@ Imports System.Windows.Forms
 Partial Public Class frmSAFT
     Inherits System.Windows.Forms.Form
 
-#Region " VARIAVEIS INTERNAS  "
-
-#End Region
-
 #Region " MOVIMENTO CONTABILISTICO "
 
     ''' <summary>
@@ -37,10 +33,10 @@ Partial Public Class frmSAFT
 
 
         Dim TempoExec As Integer
-        Dim m_Builder As New SQLConnectionStringBuilder(m_Connect)
+        Dim Builder As New SqlConnectionStringBuilder(m_Connect)
         ' The Connect Timeout from the connection string (SqlClient defaults it to 15) is reused
         ' as the command timeout in seconds.
-        TempoExec = "" & m_Builder("Connect Timeout")
+        TempoExec = "" & Builder("Connect Timeout")
         Dim oDb As New ComandoSQL(m_Conn, TempoExec)
 
 
@@ -235,7 +231,6 @@ Partial Public Class frmSAFT
                         ' is copied with no default.
                         If .AccountID.Length = 0 Then .AccountID = "Desconhecido"
                         .CompanyName = ListaEnt(I).CompanyName
-                        .CompanyName = ListaEnt(I).CompanyName
                         If .CompanyName.Trim.Length = 0 Then
                             .CompanyName = "Desconhecido"
                         End If
@@ -348,8 +343,6 @@ Partial Public Class frmSAFT
         Dim Entidade As TypeFichaEntidade
         Entidade = Nothing
 
-        Dim maximo As Integer
-
         '*** VALORS BD
         Dim cmdX As SqlCommand
         Dim rdX As SqlDataReader
@@ -368,8 +361,8 @@ Partial Public Class frmSAFT
 
 
         Dim TempoExec As Integer
-        Dim m_Builder As New SQLConnectionStringBuilder(m_Connect)
-        TempoExec = "" & m_Builder("Connect Timeout")
+        Dim Builder As New SqlConnectionStringBuilder(m_Connect)
+        TempoExec = "" & Builder("Connect Timeout")
         Dim oDb As New ComandoSQL(Links, TempoExec)
 
         Try
@@ -432,8 +425,7 @@ Partial Public Class frmSAFT
             Exit Function
         End If
 
-        maximo = NContas
-        BarraV.Maximum = BarraV.Maximum + maximo
+        BarraV.Maximum = BarraV.Maximum + NContas
 
         Plano = New GeneralLedgerAccounts
 

@@ -40,10 +40,10 @@ Partial Public Class frmSAFT
         Dim VDC As Decimal
         Dim VCC As Decimal
 
-        Dim LastErl As Integer = 0
+        Dim LastIdDiario As Integer = 0
         Dim LastTipoDoc As Integer = 0
         Dim LastIdTrans As Integer = 0
-        Dim PeriodOri As String = ""
+        Dim LastNumMov As String = ""
         Dim IdTrans As Integer = 0
         Dim IdDiario As Integer = 0
         Dim TipoDoc As Integer = 0
@@ -145,8 +145,8 @@ Partial Public Class frmSAFT
 
             Command.CommandType = CommandType.Text
             Reader = Command.ExecuteReader
-            PeriodOri = ""
-            LastErl = -1
+            LastNumMov = ""
+            LastIdDiario = -1
             LastTipoDoc = -1
             DataSistema = DateSerial(1900, 1, 1)
             DocTransaction = Nothing
@@ -174,7 +174,7 @@ Partial Public Class frmSAFT
                 ' Each change of NumMov, document type, journal or document ID starts a new
                 ' transaction. This only groups correctly because the ORDER BY keeps all rows of
                 ' one transaction adjacent, so both must change together.
-                If PeriodOri <> TmpNumMov Or (LastTipoDoc <> TipoDoc) Or (LastErl <> IdDiario) Or (LastIdTrans <> IdTrans) Then
+                If LastNumMov <> TmpNumMov Or (LastTipoDoc <> TipoDoc) Or (LastIdDiario <> IdDiario) Or (LastIdTrans <> IdTrans) Then
 
                     ' The previous transaction is stored only when the next one begins, so the
                     ' last one of the journal is stored after the loop.
@@ -335,8 +335,8 @@ Partial Public Class frmSAFT
                     End With
                 End If
 
-                LastErl = IdDiario
-                PeriodOri = TmpNumMov
+                LastIdDiario = IdDiario
+                LastNumMov = TmpNumMov
                 LastTipoDoc = TipoDoc
                 LastIdTrans = IdTrans
 
@@ -370,7 +370,6 @@ Partial Public Class frmSAFT
                             ReDim Preserve DocTransaction.Lines.DebitLine(DocTransaction.Lines.DebitLine.Length)
                         End If
 
-                        DocTransaction.Lines.DebitLine(DocTransaction.Lines.DebitLine.Length - 1) = New GeneralLedgerEntriesJournalTransactionLinesDebitLine
                         DocTransaction.Lines.DebitLine(DocTransaction.Lines.DebitLine.Length - 1) = RecebeEntradaDebito
                     End With
                 Else
@@ -388,7 +387,6 @@ Partial Public Class frmSAFT
                             ReDim Preserve DocTransaction.Lines.CreditLine(DocTransaction.Lines.CreditLine.Length)
                         End If
 
-                        DocTransaction.Lines.CreditLine(DocTransaction.Lines.CreditLine.Length - 1) = New GeneralLedgerEntriesJournalTransactionLinesCreditLine
                         DocTransaction.Lines.CreditLine(DocTransaction.Lines.CreditLine.Length - 1) = RecebeEntradaCredito
                     End With
                 End If
