@@ -6,11 +6,6 @@ Partial Public Class frmSAFT
     Inherits System.Windows.Forms.Form
 
 
-#Region "Variáveis Globais do Formulário"
-
-#End Region
-
-
 #Region "Pagamentos Gerais"
 
     ''' <summary>
@@ -38,19 +33,19 @@ Partial Public Class frmSAFT
         Dim iTimeOut As Integer = CInt("" & con.Item("Connect Timeout"))
         Dim C1 As New ComandoSQL(m_Conn, iTimeOut)
 
-        Dim Valor As Integer = 0
+        Dim IdRecibo As Integer = 0
         Dim TiposDOC As New List(Of Integer)
         Dim Recibos As New List(Of Integer)
         Dim codTipoDoc As Long = 0
         Dim codLinha As Long = 0
-        Dim codTipo As Long = 0
+        Dim iRecibo As Long = 0
 
 
         Dim rsDb As SqlClient.SqlDataReader = Nothing
 
         Dim cmdDocs As SqlClient.SqlCommand = m_Conn.CreateCommand()
 
-        Dim IsEmpty As Boolean = False
+        Dim HaValoresEmAberto As Boolean = False
         Dim NumRecibos As Integer = 0
 
         Dim VLRRet As Decimal = 0D
@@ -71,7 +66,7 @@ Partial Public Class frmSAFT
 
         Dim iAux As Integer
 
-        Dim iRet As Integer = 0
+        Dim IdReciboAnterior As Integer = 0
         Dim LinhaRec As Integer = 0 'Contador de linhas
 
         Dim oLine As SourceDocumentsPaymentsPaymentLine
@@ -134,7 +129,7 @@ Partial Public Class frmSAFT
             VLRDebDoc = 0D
 
             ' -1 means no receipt has been read yet.
-            iRet = -1
+            IdReciboAnterior = -1
 
             bOpen = True
 
@@ -172,7 +167,7 @@ Partial Public Class frmSAFT
                 ' per receipt found.
                 BarraV.Maximum += Recibos.Count
 
-                For codTipo = 0 To Recibos.Count - 1
+                For iRecibo = 0 To Recibos.Count - 1
 
                     BarraV.Value += 1
 
@@ -204,7 +199,7 @@ Partial Public Class frmSAFT
                         " LEFT JOIN CCorrente AS DL (NOLOCK) ON L.IdCCLiquidado = DL.IdCC " & _
                         " LEFT JOIN Documento AS F (NOLOCK) ON DL.IdDocumento = F.IdDocumento " & _
                         " LEFT JOIN TipoLinhaCC AS R (NOLOCK) ON D.IdTipoRetencaoCC = R.IdTipoCC " & _
-                        " WHERE D.IdCC = " & Recibos(codTipo).ToString & _
+                        " WHERE D.IdCC = " & Recibos(iRecibo).ToString & _
                         " ORDER BY T.IdTipoDoc, D.IdCC, L.IdLiqCC "
 
                     cmdDocs.CommandText = sCMD
@@ -223,20 +218,20 @@ Partial Public Class frmSAFT
                     Do While rsDb.Read And bOpen
 
                         ' ### Cria ddocumento cabeçalho ###
-                        Valor = CInt("" & rsDb.GetValue(rsDb.GetOrdinal("DocID")))
+                        IdRecibo = CInt("" & rsDb.GetValue(rsDb.GetOrdinal("DocID")))
 
 
                         codLinha = CInt("" & rsDb.GetValue(rsDb.GetOrdinal("LiqID")))
 
 
                         ' A new DocID means the previous receipt is complete and is flushed here.
-                        ' The -1 sentinel keeps the very first row from flushing anything. iRet
-                        ' carries over between queries, so each receipt is flushed on the first
-                        ' row of the next one, and the last one after the loops.
-                        If iRet <> Valor Then
+                        ' The -1 sentinel keeps the very first row from flushing anything.
+                        ' IdReciboAnterior carries over between queries, so each receipt is flushed
+                        ' on the first row of the next one, and the last one after the loops.
+                        If IdReciboAnterior <> IdRecibo Then
                             'Alterou Recibo/Documento..
 
-                            If iRet <> -1 Then
+                            If IdReciboAnterior <> -1 Then
 
                                 'Primeiro verifica se já está pago na totalidade...
                                 If Not RecIsOpen Then
@@ -253,7 +248,7 @@ Partial Public Class frmSAFT
                                         AddInfo(" Valor Recibo: " & VLRRet.ToString("#,##0.00") & " Cre: " _
                                         & VLRCre.ToString("#,##0.00") & " Deb: " & VLRDeb.ToString("#,##0.00"))
 
-                                        IsEmpty = True
+                                        HaValoresEmAberto = True
 
                                     End If
                                 End If
@@ -266,7 +261,7 @@ Partial Public Class frmSAFT
 
                                 Docs.Payment(Docs.Payment.Length - 1) = oPayment
 
-                                RecExportados.Add(iRet)
+                                RecExportados.Add(IdReciboAnterior)
 
                             End If
 
@@ -305,7 +300,7 @@ Partial Public Class frmSAFT
 
                                 ' Period is the month number, 1 to 12, as text.
                                 .Period = Month(.TransactionDate).ToString
-                                .SystemID = Valor.ToString
+                                .SystemID = IdRecibo.ToString
 
                                 idTipoRet = ("" & rsDb.GetValue(rsDb.GetOrdinal("SAFT_Tipo")))
                                 If idTipoRet = 9 Then
@@ -387,12 +382,12 @@ Partial Public Class frmSAFT
                                 ' marking.
                                 If sNIFC <> sNIFE Then
 
-                                    .CustomerID = iEntidade.ToString & "-" & Valor.ToString
+                                    .CustomerID = iEntidade.ToString & "-" & IdRecibo.ToString
 
                                     Customer = New Customer
 
                                     With Customer
-                                        .CustomerID = iEntidade.ToString & "-" & Valor.ToString
+                                        .CustomerID = iEntidade.ToString & "-" & IdRecibo.ToString
                                         .AccountID = "Desconhecido"
                                         .CompanyName = "" & rsDb.GetValue(rsDb.GetOrdinal("NomeEntidade"))
                                         .CustomerTaxID = sNIFC
@@ -488,7 +483,7 @@ Partial Public Class frmSAFT
 
                                 End With
                                 'Preenche Pagamentos relacionados com o Recibo
-                                If Not PreencherPagRecibo(oPayment, Valor) Then
+                                If Not PreencherPagRecibo(oPayment, IdRecibo) Then
                                     bOpen = False
                                     RET = False
                                 End If
@@ -562,7 +557,7 @@ Partial Public Class frmSAFT
 
                         End With
 
-                        iRet = Valor
+                        IdReciboAnterior = IdRecibo
 
 
                     Loop
@@ -573,7 +568,7 @@ Partial Public Class frmSAFT
             Next
 
             'Neste ponto acabou o último...
-            If iRet <> -1 Then
+            If IdReciboAnterior <> -1 Then
 
                 If Not RecIsOpen Then
                     If VLRRet <> VLRCre - VLRDeb Then
@@ -583,7 +578,7 @@ Partial Public Class frmSAFT
                         AddInfo(" Valor Recibo: " & VLRRet.ToString("#,##0.00") & " Cre: " _
                         & VLRCre.ToString("#,##0.00") & " Deb: " & VLRDeb.ToString("#,##0.00"))
 
-                        IsEmpty = True
+                        HaValoresEmAberto = True
 
                     End If
                 End If
@@ -595,7 +590,7 @@ Partial Public Class frmSAFT
                 End If
 
                 Docs.Payment(Docs.Payment.Length - 1) = oPayment
-                RecExportados.Add(iRet)
+                RecExportados.Add(IdReciboAnterior)
 
             End If
 
@@ -646,24 +641,24 @@ Partial Public Class frmSAFT
 
             ' Unbalanced receipts are reported only here and through the return value; they are
             ' already marked as exported.
-            If IsEmpty Then m_MensagemFinal = "Existem recibos com valores por regularizar/em aberto..."
+            If HaValoresEmAberto Then m_MensagemFinal = "Existem recibos com valores por regularizar/em aberto..."
 
 
         Catch ex As SqlClient.SqlException
             RET = False
-            MsgBox("Erro SQL em Documentos (RG)(" & Valor & "):" & ex.Message)
+            MsgBox("Erro SQL em Documentos (RG)(" & IdRecibo & "):" & ex.Message)
         Catch exDT As DataException
             RET = False
-            MsgBox("Erro DATA em Documentos (RG) (" & Valor & "):" & exDT.Message)
+            MsgBox("Erro DATA em Documentos (RG) (" & IdRecibo & "):" & exDT.Message)
         Catch exc As Exception
             RET = False
-            MsgBox("Erro em Documento (RG)(" & Valor & "):" & exc.Message)
+            MsgBox("Erro em Documento (RG)(" & IdRecibo & "):" & exc.Message)
         End Try
         ' After an error the reader must not stay open on the shared m_Conn.
         If rsDb IsNot Nothing Then rsDb.Close()
 
         ' The result is False when any receipt did not balance, even though both UPDATEs have run.
-        Return (RET And (Not IsEmpty))
+        Return (RET And (Not HaValoresEmAberto))
 
 ' Reached only from the status -1 jump. It closes the open reader and returns False without
 ' running either UPDATE.
