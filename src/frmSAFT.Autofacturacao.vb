@@ -71,13 +71,11 @@ Partial Public Class frmSAFT
         Dim vID As Long() = Nothing
         Dim dReader As SqlClient.SqlDataReader = Nothing
 
-        Dim sConnInfo As String
         Dim cbSql As New SqlClient.SqlConnectionStringBuilder(m_Connect)
         Dim iTimeOut As Integer
         ' The connection's Connect Timeout is reused as the command timeout. The builder gives its
         ' default when the string does not set it.
-        sConnInfo = "" & cbSql.Item("Connect Timeout")
-        iTimeOut = sConnInfo
+        iTimeOut = "" & cbSql.Item("Connect Timeout")
 
         Dim cmd As SqlClient.SqlCommand = m_Conn.CreateCommand
         Dim bRet As Boolean = False
@@ -220,11 +218,9 @@ Partial Public Class frmSAFT
         Dim sSqlCmd As String = ""
         Dim dReader As SqlClient.SqlDataReader = Nothing
 
-        Dim sConnInfo As String
         Dim cbSql As New SqlClient.SqlConnectionStringBuilder(m_Connect)
         Dim iTimeOut As Integer
-        sConnInfo = "" & cbSql.Item("Connect Timeout")
-        iTimeOut = sConnInfo
+        iTimeOut = "" & cbSql.Item("Connect Timeout")
 
         Dim cmd As SqlClient.SqlCommand = m_Conn.CreateCommand
         Dim bRet As Boolean = False
@@ -724,11 +720,9 @@ Partial Public Class frmSAFT
         Dim sSqlCmd As String = ""
         Dim dReader As SqlClient.SqlDataReader = Nothing
 
-        Dim sConnInfo As String
         Dim cbSql As New SqlClient.SqlConnectionStringBuilder(m_Connect)
         Dim iTimeOut As Integer
-        sConnInfo = "" & cbSql.Item("Connect Timeout")
-        iTimeOut = sConnInfo
+        iTimeOut = "" & cbSql.Item("Connect Timeout")
 
         Dim cmd As SqlClient.SqlCommand = m_Conn.CreateCommand
 
@@ -804,9 +798,9 @@ Partial Public Class frmSAFT
 
                     ' The SAFT column is never NULL because its CASE has an ELSE, so CStr always
                     ' gets a letter.
-                    Dim bKit As String = CStr(dReader.GetValue(dReader.GetOrdinal("SAFT"))).ToUpper
+                    Dim sTipo As String = CStr(dReader.GetValue(dReader.GetOrdinal("SAFT"))).ToUpper
 
-                    Select Case bKit
+                    Select Case sTipo
                         Case "O"
                             .ProductType = ProductType.O 'Outros
                         Case "P"
