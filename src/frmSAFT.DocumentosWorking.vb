@@ -24,7 +24,6 @@ Partial Public Class frmSAFT
                 " GROUP BY T.IdTipoDoc, T.TipoDoc, T.TipoCCDoc, T.SAFTTipoDoc, T.DestTipoDoc" & _
                 " HAVING T.DestTipoDoc = 1 AND T.SAFTTipoDoc IN ( 30, 31, 32, 33, 34) "
 
-        Dim ExpDocCmd As String = ""
         Dim DocWD As SourceDocumentsWorkingDocumentsWorkDocument = Nothing
 
         Dim TmpSQL As String = ""
@@ -42,12 +41,11 @@ Partial Public Class frmSAFT
         ' goes to debit, any other type to credit. Annulled documents add nothing.
         Dim VlrDebito As Decimal = 0
         Dim VlrCredito As Decimal = 0
-        Dim Documentos As Integer = 0
-        ' Facturado value of the current document.
-        Dim DocAnulado As Integer = 0
+        Dim IdDoc As Integer = 0
+        Dim Facturado As Integer = 0
         Dim DataDocumento As Date
-        ' Assigned from TipoDoc, TipoCCDoc and SAFT in turn; only the SAFT code is kept. It
-        ' chooses WorkType and Sigla, and 30 is passed as a flag to the line fill.
+        ' The SAFT code of the document type. It chooses WorkType and Sigla, and 30 is passed as a
+        ' flag to the line fill.
         Dim TipoDoc As Integer
         ' A blank NIF, or one containing CONS, CF, CS or "_____" after the first character,
         ' becomes 999999990 on both sides before they are compared.
@@ -72,10 +70,10 @@ Partial Public Class frmSAFT
         ' statement stays valid when no document was exported, e.g. IN ( -1 ) or IN ( -1, 15, 16
         ' ).
         Dim VctExportados As List(Of Integer) = New List(Of Integer)
-        Dim NomeTabela As Long = 0
+        Dim IdTipoDoc As Long = 0
         ' When this is False after the line fill, only an <ERRO> block is logged and the document
         ' is still exported.
-        Dim ClienteAdicionado As Boolean = False
+        Dim LinhasOK As Boolean = False
         ' Chosen by issue date: up to 2008-06-30 it is 21, up to 2010-06-30 20, up to 2010-12-31
         ' 21, later 23.
         Dim TaxaIva As Decimal = 0
@@ -105,7 +103,7 @@ Partial Public Class frmSAFT
         Dim DocEstado As Integer = 0
         ' Customer ids to flag with SaftExp = 1 when bParcial is set. Only documents whose NIF
         ' matches the customer's add to it. Duplicates are harmless inside IN.
-        Dim TableDlg As New List(Of Integer)
+        Dim ClientesExportados As New List(Of Integer)
         ' An empty ATCUD is written as "0", as is an empty signature in Hash, which then leaves
         ' HashControl unset.
         Dim ATCUD As String
@@ -129,8 +127,8 @@ Partial Public Class frmSAFT
 106:        sCMD.CommandType = CommandType.Text
 108:        myRDR = sCMD.ExecuteReader
 110:        While myRDR.Read
-112:            NomeTabela = CInt("" & myRDR.GetValue(myRDR.GetOrdinal("TipoDocID")))
-114:            VctDocs.Add(NomeTabela)
+112:            IdTipoDoc = CInt("" & myRDR.GetValue(myRDR.GetOrdinal("TipoDocID")))
+114:            VctDocs.Add(IdTipoDoc)
 116:        End While
 118:        myRDR.Close()
 
@@ -236,9 +234,7 @@ Partial Public Class frmSAFT
 216:                NumDoc = NumDoc + 1
 218:                DocWD = New SourceDocumentsWorkingDocumentsWorkDocument
 220:                With DocWD
-222:                    Documentos = "" & myRDR.GetValue(myRDR.GetOrdinal("IdDocumento"))
-224:                    TipoDoc = "" & myRDR.GetValue(myRDR.GetOrdinal("TipoDoc"))
-226:                    TipoDoc = "" & myRDR.GetValue(myRDR.GetOrdinal("TipoCCDoc"))
+222:                    IdDoc = "" & myRDR.GetValue(myRDR.GetOrdinal("IdDocumento"))
 228:                    TipoDoc = "" & myRDR.GetValue(myRDR.GetOrdinal("SAFT"))
 240:                    NIFd = "" & myRDR.GetValue(myRDR.GetOrdinal("NIFD"))
 242:                    If NIFd.Trim.Length = 0 Or NIFd.ToUpper.IndexOf("CONS") > 0 Or NIFd.ToUpper.IndexOf("_____") > 0 Or NIFd.ToUpper.IndexOf("CF") > 0 Or NIFd.ToUpper.IndexOf("CS") > 0 Then
@@ -251,12 +247,12 @@ Partial Public Class frmSAFT
 256:                    IdEntidade = "" & myRDR.GetValue(myRDR.GetOrdinal("IdEntidade"))
 258:                    If NIFd = NIFe Then
 260:                        .CustomerID = IdEntidade.ToString
-261:                        If bParcial Then TableDlg.Add(IdEntidade)
+261:                        If bParcial Then ClientesExportados.Add(IdEntidade)
 262:                    Else
-264:                        .CustomerID = IdEntidade.ToString & "_" & Documentos.ToString
+264:                        .CustomerID = IdEntidade.ToString & "_" & IdDoc.ToString
 266:                        Cliente = New Customer
 268:                        With Cliente
-270:                            .CustomerID = IdEntidade.ToString & "_" & Documentos.ToString
+270:                            .CustomerID = IdEntidade.ToString & "_" & IdDoc.ToString
 272:                            .AccountID = "Desconhecido"
 274:                            .CompanyName = "" & myRDR.GetValue(myRDR.GetOrdinal("NomeCliente"))
 276:                            .CustomerTaxID = NIFd
@@ -308,7 +304,7 @@ Partial Public Class frmSAFT
 416:                            .DocumentNumber = Sigla & " " & Serie & "/" & "" & myRDR.GetValue(myRDR.GetOrdinal("Numero"))
 418:                        End If
 420:                    End If
-422:                    ATCUD = ("" & myRDR.GetValue(myRDR.GetOrdinal("CodeATCUD"))).ToString
+422:                    ATCUD = "" & myRDR.GetValue(myRDR.GetOrdinal("CodeATCUD"))
 424:                    If ATCUD.Length = 0 Then ATCUD = "0"
 426:                    .ATCUD = ATCUD
 
@@ -341,11 +337,11 @@ Partial Public Class frmSAFT
 474:                    VlrImposto = Math.Round(CDec("" & myRDR.GetValue(myRDR.GetOrdinal("TotIva"))), 2)
 476:                    VlrTotal = CDec("" & myRDR.GetValue(myRDR.GetOrdinal("TotDoc")))
 478:                    VlrLiquido = VlrTotal - VlrImposto
-480:                    If PreencherLinhasWorking(.Line, Documentos, ClienteSaft, DataDocumento, VlrLiquido, ClienteAdicionado, TaxaIva, CInt(TipoDoc) = 30) = False Then
+480:                    If PreencherLinhasWorking(.Line, IdDoc, ClienteSaft, DataDocumento, VlrLiquido, LinhasOK, TaxaIva, TipoDoc = 30) = False Then
 482:                        myRDR.Close()
 484:                        Return False
 486:                    End If
-514:                    If ClienteAdicionado = False Then
+514:                    If LinhasOK = False Then
 518:                        AddInfo("<ERRO>")
 520:                        AddInfo("    Documento  :" & .DocumentNumber)
 522:                        AddInfo("    Mercadoria :" & (VlrTotal - VlrImposto).ToString("#,##0.000") & "<>" & VlrLiquido.ToString("#,##0.000"))
@@ -375,20 +371,20 @@ Partial Public Class frmSAFT
 564:                            LetraEstado = "?"
 566:                    End Select
                         ' adição de documento com código de estado exportado
-568:                    EstadoSaft = CBool(DocEstado <> 0)
+568:                    EstadoSaft = DocEstado <> 0
 
 570:                    NotasEstado = Trim("" & myRDR.GetString(myRDR.GetOrdinal("NotasEstado")))
-572:                    DocAnulado = "" & myRDR.GetValue(myRDR.GetOrdinal("Facturado"))
+572:                    Facturado = "" & myRDR.GetValue(myRDR.GetOrdinal("Facturado"))
 574:                    .DocumentStatus = New SourceDocumentsWorkingDocumentsWorkDocumentDocumentStatus
 576:                    .DocumentStatus.WorkStatusDate = .SystemEntryDate
-578:                    If DocAnulado = 2 Then
+578:                    If Facturado = 2 Then
 580:                        .DocumentStatus.WorkStatus = WorkStatus.A
 582:                        If NotasEstado.Length > 0 Then
 584:                            .DocumentStatus.Reason = (NotasEstado & Space(50)).Substring(0, 50).Trim
 586:                            .DocumentStatus.WorkStatusDate = CDate("" & myRDR.GetValue(myRDR.GetOrdinal("DataEstado")))
 588:                        End If
 608:                    Else
-612:                        If DocAnulado = 0 Then
+612:                        If Facturado = 0 Then
 614:                            MsgBox("O Documento " & .DocumentNumber & " está em aberto!" & vbCrLf & "Processo cancelado.")
 616:                            myRDR.Close()
 620:                            Return False
@@ -418,7 +414,7 @@ Partial Public Class frmSAFT
 704:                    ReDim Preserve Docs.WorkDocument(Docs.WorkDocument.Length)
 706:                End If
 708:                Docs.WorkDocument(Docs.WorkDocument.Length - 1) = DocWD
-710:                VctExportados.Add(Documentos)
+710:                VctExportados.Add(IdDoc)
 744:            End While
 746:            myRDR.Close()
 748:        Next    ' For IAux = 0
@@ -446,7 +442,6 @@ Partial Public Class frmSAFT
         " WHERE IdDocumento IN ( -1"
 804:        For IAux = 0 To VctExportados.Count - 1
 806:            TmpSQL = TmpSQL & ", " & VctExportados(IAux)
-808:            ExpDocCmd = ExpDocCmd & ", " & VctExportados(IAux)
 810:        Next
 812:        TmpSQL = TmpSQL & " )"
 
@@ -465,8 +460,8 @@ Partial Public Class frmSAFT
 836:            End With
 838:            TmpSQL = "UPDATE Cliente SET SaftExp = 1 " & _
             " WHERE IdEntidade IN ( -1"
-840:            For IAux = 0 To TableDlg.Count - 1
-842:                TmpSQL = TmpSQL & ", " & TableDlg(IAux)
+840:            For IAux = 0 To ClientesExportados.Count - 1
+842:                TmpSQL = TmpSQL & ", " & ClientesExportados(IAux)
 844:            Next
 846:            TmpSQL = TmpSQL & " )"
 
