@@ -4,14 +4,6 @@ Namespace Cyraren
 
     Public Module Rotinas
 
-        ' Numero a partir do texto, com "," ou "." como separador decimal.
-        Public Function ValSQL(ByVal sValor As String) As Decimal
-            Dim dValor As Decimal = 0
-            sValor = ("" & sValor).Trim.Replace(",", ".")
-            Decimal.TryParse(sValor, NumberStyles.Float, CultureInfo.InvariantCulture, dValor)
-            Return dValor
-        End Function
-
         ' Texto como literal SQL, com as plicas duplicadas.
         Public Function CVTextoSQL(ByVal sTexto As String) As String
             Return "'" & ("" & sTexto).Replace("'", "''") & "'"

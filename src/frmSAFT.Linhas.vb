@@ -28,11 +28,11 @@ Partial Public Class frmSAFT
         Dim Qt As Decimal = 0
         Dim TotLinha As Decimal = 0
         Dim CountL As Integer = 0
-        Dim LinHaArray As Integer = -1
+        Dim LinhaArray As Integer = -1
         Dim PoemMerc As Boolean = False
 
         Dim RefSeriesNC As String = ""
-        Dim signal As String = ""
+        Dim sRegiao As String = ""
 
         Dim TaxRegW As Integer = 0
         Dim TaxCC As Integer = 0
@@ -93,7 +93,7 @@ Partial Public Class frmSAFT
 
             Rts = consult.ExecuteReader
 
-            LinHaArray = -1
+            LinhaArray = -1
 
             While Rts.Read
 
@@ -234,19 +234,19 @@ Partial Public Class frmSAFT
 
                         ' LER IMPOSTO DA LINHA E NÃO DO DOC!!!
 
-                        signal = "PT"
+                        sRegiao = "PT"
                         ' Region codes other than 0, 1 and 2 keep the default PT.
-                        TaxRegW = CType("" & Rts.GetValue(Rts.GetOrdinal("Regiao")), Decimal)
-                        Select Case CInt(TaxRegW)
-                            Case 0 : signal = "PT"
-                            Case 1 : signal = "PT-MA"
-                            Case 2 : signal = "PT-AC"
+                        TaxRegW = "" & Rts.GetValue(Rts.GetOrdinal("Regiao"))
+                        Select Case TaxRegW
+                            Case 0 : sRegiao = "PT"
+                            Case 1 : sRegiao = "PT-MA"
+                            Case 2 : sRegiao = "PT-AC"
                         End Select
 
                         ExemReason = "ISE"
-                        TaxCC = CType("" & Rts.GetValue(Rts.GetOrdinal("Isencao")), Decimal)
+                        TaxCC = "" & Rts.GetValue(Rts.GetOrdinal("Isencao"))
                         ' Unknown exemption types keep the default ISE.
-                        Select Case CInt(TaxCC)
+                        Select Case TaxCC
                             Case 0 : ExemReason = "ISE"
                             Case 1 : ExemReason = "OUT"
                             Case 2 : ExemReason = "NS"
@@ -264,46 +264,46 @@ Partial Public Class frmSAFT
                             Select Case TxIvaTexto
                                 Case 5
                                     .TaxCode = "RED"
-                                    .TaxCountryRegion = signal      ' Português
+                                    .TaxCountryRegion = sRegiao      ' Português
                                 Case 6
                                     .TaxCode = "RED"
-                                    .TaxCountryRegion = signal      ' Português
+                                    .TaxCountryRegion = sRegiao      ' Português
                                 Case 17
                                     .TaxCode = "NOR"
-                                    .TaxCountryRegion = signal      ' Português
+                                    .TaxCountryRegion = sRegiao      ' Português
                                 Case 19
                                     .TaxCode = "NOR"
-                                    .TaxCountryRegion = signal      ' Português
+                                    .TaxCountryRegion = sRegiao      ' Português
                                 Case 20
                                     .TaxCode = "NOR"
-                                    .TaxCountryRegion = signal      ' Português
+                                    .TaxCountryRegion = sRegiao      ' Português
                                 Case 21
                                     .TaxCode = "NOR"
-                                    .TaxCountryRegion = signal      ' Português
+                                    .TaxCountryRegion = sRegiao      ' Português
                                 Case 23
                                     .TaxCode = "NOR"
-                                    .TaxCountryRegion = signal      ' Português
+                                    .TaxCountryRegion = sRegiao      ' Português
                                 Case 12
                                     .TaxCode = "INT"
-                                    .TaxCountryRegion = signal      ' Português
+                                    .TaxCountryRegion = sRegiao      ' Português
                                 Case 13
                                     .TaxCode = "INT"
-                                    .TaxCountryRegion = signal      ' Português
+                                    .TaxCountryRegion = sRegiao      ' Português
                                 Case 14
                                     .TaxCode = "NOR"
-                                    .TaxCountryRegion = signal      ' Português
+                                    .TaxCountryRegion = sRegiao      ' Português
                                 Case 16
                                     .TaxCode = "NOR"
-                                    .TaxCountryRegion = signal      ' Português
+                                    .TaxCountryRegion = sRegiao      ' Português
                                 Case 0
                                     ' ExemReason still holds ISE, OUT or NS here. It is
                                     ' overwritten with the reason text further down, so this
                                     ' assignment must stay before that block.
                                     .TaxCode = ExemReason
-                                    .TaxCountryRegion = signal      ' Português
+                                    .TaxCountryRegion = sRegiao      ' Português
                                 Case Else
                                     .TaxCode = "NOR"
-                                    .TaxCountryRegion = signal      ' Português
+                                    .TaxCountryRegion = sRegiao      ' Português
                             End Select
 
                             .Item = TxIvaTexto
@@ -418,23 +418,19 @@ Partial Public Class frmSAFT
                 End If
                 '==================================================================================================
                 '==================================================================================================
-                If LinHaArray = -1 Then
-                    ' LinHaArray counts the lines stored, and the newest line always goes to index
-                    ' LinHaArray - 1.
+                If LinhaArray = -1 Then
+                    ' LinhaArray counts the lines stored, and the newest line always goes to index
+                    ' LinhaArray - 1.
                     ReDim Linhas(0)
-                    LinHaArray = 1
+                    LinhaArray = 1
                 Else
-                    LinHaArray = LinHaArray + 1
-                    ReDim Preserve Linhas(LinHaArray - 1)
+                    LinhaArray = LinhaArray + 1
+                    ReDim Preserve Linhas(LinhaArray - 1)
                 End If
-                Linhas(LinHaArray - 1) = ln
+                Linhas(LinhaArray - 1) = ln
             End While
 
-            Try
-                CountL = LinHaArray - 1
-            Catch ex As Exception
-                CountL = 0
-            End Try
+            CountL = LinhaArray - 1
             Rts.Close()
 
             ' PoemMerc is set for every row read, so this placeholder is only added when the
@@ -518,14 +514,14 @@ Partial Public Class frmSAFT
 
                 '==================================================================================================
                 '==================================================================================================
-                If LinHaArray = -1 Then
+                If LinhaArray = -1 Then
                     ReDim Linhas(0)
-                    LinHaArray = 1
+                    LinhaArray = 1
                 Else
-                    LinHaArray = LinHaArray + 1
-                    ReDim Preserve Linhas(LinHaArray - 1)
+                    LinhaArray = LinhaArray + 1
+                    ReDim Preserve Linhas(LinhaArray - 1)
                 End If
-                Linhas(LinHaArray - 1) = ln
+                Linhas(LinhaArray - 1) = ln
             End If
             ' When the header total TotalMerc differs in size from the sum of the signed line
             ' amounts, the difference is absorbed by product lines from the last one backwards.
@@ -560,7 +556,7 @@ Partial Public Class frmSAFT
                         ' With a zero quantity the whole amount becomes the unit price, the same
                         ' rule the query uses for UnitPrice.
                         If LTemp.Quantity > 0 Then
-                            LTemp.UnitPrice = Math.Round(Qt / Cyraren.Rotinas.ValSQL(CStr(LTemp.Quantity)), 3)
+                            LTemp.UnitPrice = Math.Round(Qt / LTemp.Quantity, 3)
                         Else
                             LTemp.UnitPrice = Qt
                         End If
