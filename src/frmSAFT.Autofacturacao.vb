@@ -3,8 +3,6 @@ Imports System.Xml
 Imports System.Windows.Forms
 Imports System.Data
 Imports System.Data.SqlClient
-Imports System.IO.Compression
-Imports Ionic.Zip
 
 Partial Public Class frmSAFT
     Inherits System.Windows.Forms.Form

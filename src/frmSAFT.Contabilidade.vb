@@ -1,6 +1,4 @@
 Imports System.Data.SqlClient
-Imports System.Security.Cryptography
-Imports System.Windows.Forms.ListView
 Imports System.Windows.Forms
 
 

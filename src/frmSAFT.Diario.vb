@@ -1,4 +1,3 @@
-Imports Ionic.Zip
 Imports System.Data.SqlClient
 Imports System.Math
 

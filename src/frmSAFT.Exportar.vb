@@ -4,7 +4,6 @@ Imports System.Xml
 Imports System.Text
 Imports System.Xml.Serialization
 Imports System.IO
-Imports Ionic.Zip
 Imports SAFTv302.Cyraren
 
 

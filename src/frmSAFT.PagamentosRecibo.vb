@@ -1,7 +1,5 @@
 Imports System.Xml.Serialization
 Imports System.Data.SqlClient
-Imports System.Data.Odbc
-Imports System.Security.Cryptography.X509Certificates
 
 Partial Public Class frmSAFT
     Inherits System.Windows.Forms.Form

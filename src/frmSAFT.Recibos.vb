@@ -1,5 +1,3 @@
-Imports System.IO.Compression
-Imports System.Security.Cryptography.X509Certificates
 Imports System.Text
 
 Partial Public Class frmSAFT

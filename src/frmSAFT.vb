@@ -1,8 +1,6 @@
 Imports System.Data.SqlClient
 Imports System.ComponentModel
-Imports Ionic.Zip
 Imports System.Xml
-Imports System.Runtime.InteropServices
 
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Public Class frmSAFT
