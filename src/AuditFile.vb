@@ -120,11 +120,6 @@ Public Class Product
     Public ProductNumberCode As String
 End Class
 
-' Only created by the code (New TaxTable); the file's tax table is AuditFileMasterFiles.TaxTable.
-<XmlType(Namespace:=AuditFile.NS)>
-Public Class TaxTable
-End Class
-
 <XmlType(Namespace:=AuditFile.NS)>
 Public Class TaxTableEntry
     Public TaxType As TaxType

@@ -32,7 +32,6 @@ Partial Public Class frmSAFT
         ' Reads Connect Timeout from the connection string and reuses it as the command timeout
         ' for every statement, so long queries get the same seconds as the login.
         Dim TimeOutSQL As Integer = "" & VSql.Item("Connect Timeout")
-        Dim CS As ComandoSQL = New ComandoSQL(m_Conn, TimeOutSQL)
 
         Dim NumDoc As Integer = 0
         Dim IAux As Integer
@@ -65,7 +64,6 @@ Partial Public Class frmSAFT
         Dim VlrTotal As Decimal = 0
         ' Ids of the document types to export, in the order the server returned them.
         Dim VctDocs As List(Of Integer) = New List(Of Integer)
-        Dim VctClientes As List(Of Integer) = New List(Of Integer)
         ' Ids of every document added to Docs. The UPDATE starts its IN list with -1 so the
         ' statement stays valid when no document was exported, e.g. IN ( -1 ) or IN ( -1, 15, 16
         ' ).
@@ -81,14 +79,12 @@ Partial Public Class frmSAFT
         Dim myRDR As SqlDataReader = Nothing
         Dim sCMD As SqlCommand = m_Conn.CreateCommand
         Dim uCMD As SqlCommand = m_Conn.CreateCommand
-        Dim tabela As String = ""
 
         ' Holds the number of the last document built, so the error messages name the document
         ' being processed.
         Dim sourceKey As String = ""
         Dim Sigla As String = ""
         Dim Serie As String = ""
-        Dim TxtSerie As String = ""
         Dim TxtNumero As String = ""
         ' The stored InvoiceNo is kept only when its number equals NumDocumento. Otherwise the
         ' number is rebuilt as Sigla, space, Serie, "/", number; Serie is SerieTipoDoc, falling

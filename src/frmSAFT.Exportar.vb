@@ -296,7 +296,6 @@ Partial Public Class frmSAFT
     Private Function GerarFicheiro_XML() As Boolean
 
         Dim myAudit As New AuditFile
-        Dim myAudit_tx As New TaxTable
 
         Dim Ano As Integer
         Dim Mes As Integer

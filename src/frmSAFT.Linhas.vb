@@ -22,7 +22,6 @@ Partial Public Class frmSAFT
         ' The command timeout reuses the Connect Timeout of the connection string, converted from
         ' its text form.
         Dim _ConnTimeOut As Integer = "" & Sb.Item("Connect Timeout")
-        Dim Cmd As New ComandoSQL(m_Conn, _ConnTimeOut)
         Dim Rts As SqlDataReader = Nothing
         Dim vLin As Integer = 0
         Dim Qt As Decimal = 0

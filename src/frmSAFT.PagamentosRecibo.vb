@@ -14,10 +14,8 @@ Partial Public Class frmSAFT
 
         ' The connection string's Connect Timeout is reused as the command timeout below.
         ConnectionTimeOut = "" & oConnStr("Connect Timeout")
-        Dim oCmd As New ComandoSQL(m_Conn, ConnectionTimeOut)
         Dim nCount As Integer = 0
         Dim nPMTipoPagamento As Integer = 0
-        Dim nLinha As Integer = 0
         Dim dtPag As Date = Now()
         Dim nAmount As Decimal = 0
 

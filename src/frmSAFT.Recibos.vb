@@ -29,7 +29,6 @@ Partial Public Class frmSAFT
         Dim con As New SqlClient.SqlConnectionStringBuilder(m_Connect)
         ' The connection's Connect Timeout is reused as the timeout for every command.
         Dim iTimeOut As Integer = CInt("" & con.Item("Connect Timeout"))
-        Dim C1 As New ComandoSQL(m_Conn, iTimeOut)
 
         Dim IdRecibo As Integer = 0
         Dim TiposDOC As New List(Of Integer)

@@ -19,7 +19,6 @@ Partial Public Class frmSAFT
     Dim m_CodAPP As String
     Dim m_TotalErros As Integer
     Dim m_MensagemFinal As String
-    Dim m_MensagemEnvio As String
     Dim m_GerouComErros As Boolean
     Dim m_ErroEnvioAT As Boolean
     Dim m_SaftFacturacao As Boolean
