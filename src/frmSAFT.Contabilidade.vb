@@ -177,7 +177,7 @@ Partial Public Class frmSAFT
         C = Nothing
         F = Nothing
 
-        Dim I As Integer, Pronto As Integer
+        Dim I As Integer
         Dim EhCliente As Boolean, EhFornecedor As Boolean
         I = 0
         ' C/F
@@ -192,9 +192,8 @@ Partial Public Class frmSAFT
         Try
 
             ' Clientes
-            Pronto = iCountEnt
 
-            For I = 1 To Pronto
+            For I = 1 To iCountEnt
                 EhCliente = (ListaEnt(I).TipoCli > 0)
                 EhFornecedor = (ListaEnt(I).TipoFor > 0)
                 BarraV.Value += 1
@@ -329,7 +328,7 @@ Partial Public Class frmSAFT
         ' dados a preencher
         Dim sSQL As String
         Dim NContas As Integer
-        Dim CodID, CodDesc As String
+        Dim CodID, CodAte As String
         Dim AcumD, AcumC As String
 
         'SAFT
@@ -476,7 +475,7 @@ Partial Public Class frmSAFT
             ' Substring(0, 1) below has a character.
             For alfa As Integer = 1 To 9
                 CodID = "'" + alfa.ToString + "'"
-                CodDesc = "'" + alfa.ToString + "99999999999999999999'"
+                CodAte = "'" + alfa.ToString + "99999999999999999999'"
 
                 If m_Taxonomia <> "T1" And
                     m_Taxonomia <> "T2" And
@@ -492,7 +491,7 @@ Partial Public Class frmSAFT
                         " ON ( C.NCtrConta = E.NifEnt AND C.PaisConta = E.PaisEnt " & _
                         " AND LEN(RTRIM(LTRIM(E.NifEnt))) > 0) " & _
                         " WHERE C.CodConta >= " + CodID + _
-                        " AND C.CodConta <= " + CodDesc + _
+                        " AND C.CodConta <= " + CodAte + _
                         " ORDER BY C.CodConta "
                 Else
                     ' Taxonomica
@@ -508,7 +507,7 @@ Partial Public Class frmSAFT
                         " ON ( C.NCtrConta = E.NifEnt AND C.PaisConta = E.PaisEnt " & _
                         " AND LEN(RTRIM(LTRIM(E.NifEnt))) > 0 ) " & _
                                                 " WHERE C.CodConta >= " + CodID + _
-                        " AND C.CodConta <= " + CodDesc + _
+                        " AND C.CodConta <= " + CodAte + _
                         " ORDER BY C.CodConta "
                 End If
                 cmdX.CommandText = sSQL

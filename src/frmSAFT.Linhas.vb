@@ -23,8 +23,8 @@ Partial Public Class frmSAFT
         ' its text form.
         Dim _ConnTimeOut As Integer = "" & Sb.Item("Connect Timeout")
         Dim Rts As SqlDataReader = Nothing
-        Dim vLin As Integer = 0
-        Dim Qt As Decimal = 0
+        Dim IdProduto As Integer = 0
+        Dim Liquido As Decimal = 0
         Dim TotLinha As Decimal = 0
         Dim CountL As Integer = 0
         Dim LinhaArray As Integer = -1
@@ -96,8 +96,8 @@ Partial Public Class frmSAFT
 
             While Rts.Read
 
-                vLin = "" & Rts.GetValue(Rts.GetOrdinal("ProdID"))
-                Qt = "" & Rts.GetValue(Rts.GetOrdinal("Liquido"))
+                IdProduto = "" & Rts.GetValue(Rts.GetOrdinal("ProdID"))
+                Liquido = "" & Rts.GetValue(Rts.GetOrdinal("Liquido"))
                 '==================================================================================================
                 ' Linhas de Documento
                 '==================================================================================================
@@ -105,7 +105,7 @@ Partial Public Class frmSAFT
 
                 ' ProdID is -1 for lines without a product. Those lines are written as text lines
                 ' with zero quantity, price and amount, and always with an ISE tax.
-                If vLin > 0 Then
+                If IdProduto > 0 Then
                     ' Campos de Referencia se a Doc Crédito
 
                     With ln
@@ -182,28 +182,28 @@ Partial Public Class frmSAFT
                         If .UnitPrice < 0 Then .UnitPrice *= -1
 
                         '<DebitAmount></DebitAmount>
-                        Qt = "" & Rts.GetValue(Rts.GetOrdinal("Liquido"))
+                        Liquido = "" & Rts.GetValue(Rts.GetOrdinal("Liquido"))
 
                         '<ProductCode></ProductCode>
-                        .ProductCode = "P:" & vLin
+                        .ProductCode = "P:" & IdProduto
 
-                        .Item = Qt
+                        .Item = Liquido
 
-                        If Qt < 0 Then
-                            .Item = Qt * -1
+                        If Liquido < 0 Then
+                            .Item = Liquido * -1
                         End If
 
                         ' Amounts are written unsigned and the sign goes into the element choice.
                         ' aDebito reverses the mapping: a net of -50 is written as 50 under
                         ' CreditAmount normally, and as 50 under DebitAmount when aDebito is set.
                         If aDebito Then
-                            If Qt >= 0 Then
+                            If Liquido >= 0 Then
                                 .ItemElementName = ItemChoiceType7.CreditAmount
                             Else
                                 .ItemElementName = ItemChoiceType7.DebitAmount
                             End If
                         Else
-                            If Qt >= 0 Then
+                            If Liquido >= 0 Then
                                 .ItemElementName = ItemChoiceType7.DebitAmount
                             Else
                                 .ItemElementName = ItemChoiceType7.CreditAmount
@@ -211,7 +211,7 @@ Partial Public Class frmSAFT
                         End If
 
                         'acumula total de mercadoria
-                        TotLinha += Qt
+                        TotLinha += Liquido
 
                         If Len(.UnitOfMeasure) = 0 Then
                             .UnitOfMeasure = "UN"
@@ -367,12 +367,12 @@ Partial Public Class frmSAFT
                         .UnitPrice = 0.0
 
                         '<DebitAmount></DebitAmount>
-                        Qt = 0.0
+                        Liquido = 0.0
 
                         '<ProductCode></ProductCode>
                         .ProductCode = "P:" & -1
 
-                        .Item = Qt
+                        .Item = Liquido
 
                         If aDebito Then
                             .ItemElementName = ItemChoiceType7.CreditAmount
@@ -465,12 +465,12 @@ Partial Public Class frmSAFT
                 ln.UnitPrice = 0.0
 
                 '<DebitAmount></DebitAmount>
-                Qt = 0.0
+                Liquido = 0.0
 
                 '<ProductCode></ProductCode>
                 ln.ProductCode = "P:" & -1
 
-                ln.Item = Qt
+                ln.Item = Liquido
 
                 If aDebito Then
                     ln.ItemElementName = ItemChoiceType7.CreditAmount
@@ -538,26 +538,26 @@ Partial Public Class frmSAFT
                     ' Text lines and the placeholder carry "P:-1" and keep a zero amount, so they
                     ' never take any part of the difference.
                     If LTemp.ProductCode <> "P:-1" Then
-                        Qt = LTemp.Item
+                        Liquido = LTemp.Item
                         ' A negative AC, where the header total is above the line sum, always
                         ' takes this branch and raises the line amount. For example, AC = -5 turns
                         ' 30 into 35 and ends the loop at once. A positive AC larger than the line
                         ' empties that line and carries the rest to the previous one.
-                        If Qt >= AC Then
-                            Qt -= AC
+                        If Liquido >= AC Then
+                            Liquido -= AC
                             AC = 0
                         Else
-                            AC -= Qt
-                            Qt = 0
+                            AC -= Liquido
+                            Liquido = 0
                         End If
-                        LTemp.Item = Qt
+                        LTemp.Item = Liquido
                         ' Item holds the unsigned amount, so the unit price is rebuilt from it.
                         ' With a zero quantity the whole amount becomes the unit price, the same
                         ' rule the query uses for UnitPrice.
                         If LTemp.Quantity > 0 Then
-                            LTemp.UnitPrice = Math.Round(Qt / LTemp.Quantity, 3)
+                            LTemp.UnitPrice = Math.Round(Liquido / LTemp.Quantity, 3)
                         Else
-                            LTemp.UnitPrice = Qt
+                            LTemp.UnitPrice = Liquido
                         End If
                         If AC = 0 Then Exit For
                     End If

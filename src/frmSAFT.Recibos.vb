@@ -68,7 +68,7 @@ Partial Public Class frmSAFT
 
         Dim oLine As SourceDocumentsPaymentsPaymentLine
 
-        Dim idTipoRet As Integer = 0
+        Dim iTipoSAFT As Integer = 0
 
         Dim sNIFC As String = ""
         Dim sNIFE As String = ""
@@ -217,10 +217,6 @@ Partial Public Class frmSAFT
                         ' ### Cria ddocumento cabeçalho ###
                         IdRecibo = CInt("" & rsDb.GetValue(rsDb.GetOrdinal("DocID")))
 
-
-                        codLinha = CInt("" & rsDb.GetValue(rsDb.GetOrdinal("LiqID")))
-
-
                         ' A new DocID means the previous receipt is complete and is flushed here.
                         ' The -1 sentinel keeps the very first row from flushing anything.
                         ' IdReciboAnterior carries over between queries, so each receipt is flushed
@@ -299,8 +295,8 @@ Partial Public Class frmSAFT
                                 .Period = Month(.TransactionDate).ToString
                                 .SystemID = IdRecibo.ToString
 
-                                idTipoRet = ("" & rsDb.GetValue(rsDb.GetOrdinal("SAFT_Tipo")))
-                                If idTipoRet = 9 Then
+                                iTipoSAFT = ("" & rsDb.GetValue(rsDb.GetOrdinal("SAFT_Tipo")))
+                                If iTipoSAFT = 9 Then
                                     .PaymentType = Global.SAFTv302.SAFTPTPaymentType.RG
                                 Else
                                     .PaymentType = Global.SAFTv302.SAFTPTPaymentType.RC
@@ -336,12 +332,12 @@ Partial Public Class frmSAFT
 
                                     .SourceID = Trim(rsDb.GetString(rsDb.GetOrdinal("UserID")) & "")
 
-                                    idTipoRet = ("" & rsDb.GetValue(rsDb.GetOrdinal("SAFT_Use")))
+                                    iTipoSAFT = ("" & rsDb.GetValue(rsDb.GetOrdinal("SAFT_Use")))
 
 
                                     ' Values 1 and 2 both map to M. Any value outside 0 to 3
                                     ' leaves SourcePayment unset.
-                                    Select Case idTipoRet
+                                    Select Case iTipoSAFT
                                         Case 0 : .SourcePayment = SAFTPTSourcePayment.P
                                         Case 1 : .SourcePayment = SAFTPTSourcePayment.M
                                         Case 2 : .SourcePayment = SAFTPTSourcePayment.M

@@ -1024,7 +1024,7 @@ Partial Public Class frmSAFT
         ' The builder returns the default for a known key when the connection string omits it, so
         ' commands reuse the connect timeout. With no setting that is 15 seconds; a value of 0
         ' means commands never time out.
-        Dim Timer As Integer = "" & ConstrString("Connect Timeout")
+        Dim TempoExec As Integer = "" & ConstrString("Connect Timeout")
         Dim myCmd As SqlCommand = m_Conn.CreateCommand
         Dim CodDoc As String = ""
         Dim DesgDoc As String = ""
@@ -1075,7 +1075,7 @@ Partial Public Class frmSAFT
 
         Try
             myCmd.CommandText = sSql
-            myCmd.CommandTimeout = Timer
+            myCmd.CommandTimeout = TempoExec
             myCmd.CommandType = CommandType.Text
             dr = myCmd.ExecuteReader
             Dim LstVitm As ListViewItem = Nothing
